@@ -1,0 +1,2 @@
+Public Class Alarm
+End Class

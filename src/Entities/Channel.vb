@@ -1,0 +1,2 @@
+Public Class Channel
+End Class

@@ -1,0 +1,2 @@
+Public Class Chart
+End Class

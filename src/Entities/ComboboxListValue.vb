@@ -1,0 +1,2 @@
+Public Class ComboboxListValue
+End Class

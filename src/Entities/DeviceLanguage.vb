@@ -1,0 +1,2 @@
+Public Class DeviceLanguage
+End Class

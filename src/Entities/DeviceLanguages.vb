@@ -1,0 +1,2 @@
+Public Class DeviceLanguages
+End Class

@@ -1,0 +1,2 @@
+Public Class EventDevice
+End Class

@@ -1,0 +1,2 @@
+Public Class FileClass
+End Class

@@ -1,0 +1,2 @@
+Public Class FileSelector
+End Class
