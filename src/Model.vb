@@ -3,7 +3,7 @@ Imports System.Collections.ObjectModel
 ''' <summary>
 ''' Reads and writes the program's SQLite database.
 ''' </summary>
-Public Class Model
+Partial Public Class Model
     Public Shared Function selectMisuraOffline(idDispositivo As Long, idElenco As Long, fattore As Short, culture As String) As MeasureOffline
         Return Nothing
     End Function
@@ -21,6 +21,13 @@ Public Class Model
     End Function
 
     Public Shared Function selectMenuParametro(idDispositivo As Long, culture As String) As ObservableCollection(Of MenuParameter)
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' The id of the model whose numeric code the device answered with, or Nothing when no model has it.
+    ''' </summary>
+    Public Shared Function selectIdModelloByCodice(codiceNumerico As Long) As Long?
         Return Nothing
     End Function
 

@@ -1,0 +1,16 @@
+''' <summary>
+''' The device's register map: the addresses that ChannelClass reads and writes. The device
+''' stand-in's data file (stubs/DeviceStandIn/device.txt) follows it. Every register answers both
+''' read functions (3 and 4).
+''' Blocks: 0-99 identification and status; 100-999 measures (addresses in the database);
+''' 1000-1999 parameters (addresses in the database), passwords, write authorisation, commands;
+''' 2000-6999 project files and clock; 7000-9999 offline log and waveforms; 10000-10999 events and alarms.
+''' </summary>
+Public Module RegisterMap
+    ''' <summary>Model code of the device (Models.CodiceNumerico in the database).</summary>
+    Public Const MODEL_CODE As Integer = 0
+    ''' <summary>Serial number, 2 registers (UINT32).</summary>
+    Public Const SERIAL_NUMBER As Integer = 1
+    ''' <summary>Status: 1 = running, 0 = stopped or in alarm.</summary>
+    Public Const STATUS As Integer = 10
+End Module
