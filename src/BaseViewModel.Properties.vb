@@ -93,12 +93,6 @@ Partial Public Class BaseViewModel
     Private Sub disconnect(flag As Boolean)
     End Sub
 
-    Private Sub loadProjectFolder()
-    End Sub
-
-    Private Sub loadUserDefaultSaveFolder()
-    End Sub
-
     Private Function loadSourceImage(path As String) As System.Windows.Media.ImageSource
         Return Nothing
     End Function

@@ -5,6 +5,7 @@ Imports System.Collections.ObjectModel
 ''' </summary>
 Public Class MenuParameter
     Public Property IdMenuParameter As Long
+    Public Property Descrizione As String
     Public Property IsSelected As Boolean
     Public Property IsMenuExpanded As Boolean
     Public Property SubMenus As New ObservableCollection(Of MenuParameter)

@@ -1,0 +1,5 @@
+''' <summary>
+''' The Alarms screen (ViewName "Alarms").
+''' </summary>
+Class AlarmsView
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' The Channel screen (ViewName "Channel").
+''' </summary>
+Class ChannelView
+End Class

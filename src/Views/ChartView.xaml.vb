@@ -1,0 +1,5 @@
+''' <summary>
+''' The Chart screen (ViewName "Chart").
+''' </summary>
+Class ChartView
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' The Commands screen (ViewName "Commands").
+''' </summary>
+Class CommandsView
+End Class

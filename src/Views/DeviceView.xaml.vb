@@ -1,0 +1,5 @@
+''' <summary>
+''' The Device screen (ViewName "Device").
+''' </summary>
+Class DeviceView
+End Class

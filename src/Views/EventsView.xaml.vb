@@ -1,0 +1,5 @@
+''' <summary>
+''' The Events screen (ViewName "Events").
+''' </summary>
+Class EventsView
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' The Offline log screen (ViewName "Log").
+''' </summary>
+Class LogView
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' The Monitoring screen (ViewName "Monitoring").
+''' </summary>
+Class MonitoringView
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' The Parameters screen (ViewName "Parameters").
+''' </summary>
+Class ParametersView
+End Class

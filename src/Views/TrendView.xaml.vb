@@ -1,0 +1,5 @@
+''' <summary>
+''' The Trend screen (ViewName "Trend").
+''' </summary>
+Class TrendView
+End Class

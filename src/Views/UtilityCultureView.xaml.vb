@@ -1,0 +1,5 @@
+''' <summary>
+''' The Culture screen (ViewName "UtilityCulture").
+''' </summary>
+Class UtilityCultureView
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' The Drivers screen (ViewName "UtilityDriver").
+''' </summary>
+Class UtilityDriverView
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' The User screen (ViewName "UtilityUser").
+''' </summary>
+Class UtilityUserView
+End Class
