@@ -87,12 +87,6 @@ Partial Public Class BaseViewModel
         End Set
     End Property
 
-    Private Sub connect(setting As ChannelClass.CX01_CONNECTION_SETTING, keepOpen As Boolean)
-    End Sub
-
-    Private Sub disconnect(flag As Boolean)
-    End Sub
-
     Private Sub loadProjectFolder()
     End Sub
 
@@ -100,10 +94,6 @@ Partial Public Class BaseViewModel
     End Sub
 
     Private Function loadSourceImage(path As String) As System.Windows.Media.ImageSource
-        Return Nothing
-    End Function
-
-    Private Function getIdModello(messages As List(Of ModbusProtocol.Message)) As Long?
         Return Nothing
     End Function
 
