@@ -299,7 +299,11 @@ INSERT INTO Resources (IdResource, Culture, Testo) VALUES
     ('20092', 'en-US', 'Log records out of time order were not loaded; the last record loaded is of {0}'),
     ('20092', 'it-IT', 'Record del log fuori ordine temporale non caricati; l''ultimo record caricato è del {0}'),
     ('20109', 'en-US', 'The device does not allow writing parameters now'),
-    ('20109', 'it-IT', 'Il dispositivo non consente ora la scrittura dei parametri');
+    ('20109', 'it-IT', 'Il dispositivo non consente ora la scrittura dei parametri'),
+    ('Connected', 'en-US', 'Connected'),
+    ('Connected', 'it-IT', 'Connesso'),
+    ('Disconnected', 'en-US', 'Disconnected'),
+    ('Disconnected', 'it-IT', 'Disconnesso');
 
 INSERT INTO Channels (IdCanale, Descrizione, Tipo, PortName, IpAddress, Port, SlaveAddress, TimeoutMs)
     VALUES (1, 'Device stand-in (TCP)', 1, NULL, '127.0.0.1', 5020, 1, 1000);
