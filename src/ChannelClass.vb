@@ -27,6 +27,8 @@ Partial Public Class ChannelClass
 
     ''' <summary>The most registers that one read (functions 3 and 4) may ask for.</summary>
     Private Const MAX_READ_REGISTERS As Integer = 125
+    ''' <summary>The most registers that one write (function 16) may carry.</summary>
+    Private Const MAX_WRITE_REGISTERS As Integer = 123
     Private Const HID_REPORT_LENGTH As Integer = 64
 
     ''' <summary>Raised once when the link closes, by closeConnection or on a link error.</summary>
@@ -151,6 +153,22 @@ Partial Public Class ChannelClass
         Dim messages As New List(Of Message)
         For offset As Integer = 0 To quantity - 1 Step MAX_READ_REGISTERS
             messages.Add(New Message(_channel.SlaveAddress, Constants.MODBUS_FUNCTION.f4_READINPUT_REGISTER, address + offset, Math.Min(MAX_READ_REGISTERS, quantity - offset)))
+        Next
+        Return messages
+    End Function
+
+    ''' <summary>
+    ''' The writes of values from address: function 6 for one value, else function 16 with at most
+    ''' 123 registers each.
+    ''' </summary>
+    Private Function writeRegisters(address As Integer, values As Integer()) As List(Of Message)
+        Dim messages As New List(Of Message)
+        If values.Length = 1 Then
+            messages.Add(New Message(_channel.SlaveAddress, Constants.MODBUS_FUNCTION.f6_WRITE_SINGLE_REGISTER, address, values))
+            Return messages
+        End If
+        For offset As Integer = 0 To values.Length - 1 Step MAX_WRITE_REGISTERS
+            messages.Add(New Message(_channel.SlaveAddress, Constants.MODBUS_FUNCTION.f16_WRITE_MULTIPLE_REGISTERS, address + offset, values.Skip(offset).Take(MAX_WRITE_REGISTERS).ToArray()))
         Next
         Return messages
     End Function
