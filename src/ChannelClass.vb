@@ -92,6 +92,8 @@ Partial Public Class ChannelClass
     Public Sub execute(item As QueueItem)
         Try
             _log.Info($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {item.Type}")
+            ' An item queued again (a retry) is sent anew.
+            item.Messages.Clear()
             Select Case item.Type
                 Case QueueItem.ITEM_TYPE.MODEL_READ : readModel(item)
                 Case QueueItem.ITEM_TYPE.READ_STATUS, QueueItem.ITEM_TYPE.KEEP_ALIVE : readStatus(item)
