@@ -126,6 +126,8 @@ Partial Public Class BaseViewModel
                     _requestQueue.enqueue(item)
                     Exit While
                 End If
+                If item.Culture Is Nothing Then item.Culture = _user.Culture
+                If item.IdModello = 0 AndAlso _device IsNot Nothing Then item.IdModello = _device.IdModello
                 channelClass.execute(item)
                 _answerQueue.enqueue(item)
             Catch ex As Exception
@@ -161,6 +163,7 @@ Partial Public Class BaseViewModel
                 Case QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS : manageReadDevicePasswords(item)
                 Case QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS_FLASHLOADER : manageReadDevicePasswordsFlashloader(item)
                 Case QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS_PROJECT : manageReadDevicePasswordsProject(item)
+                Case QueueItem.ITEM_TYPE.COMMAND_SEND : manageCommandSend(item)
                 Case QueueItem.ITEM_TYPE.INFO_TEXT_READ : manageInfoTextRead(item)
                 Case QueueItem.ITEM_TYPE.INFO_TEXT_WRITE : manageInfoTextWrite()
                 Case QueueItem.ITEM_TYPE.LOGO_READ : manageLogoRead(item)

@@ -95,10 +95,6 @@ Partial Public Class BaseViewModel
         Return String.Empty
     End Function
 
-    Private Function getParameters(queueItem As QueueItem, authenticated As Boolean) As ObservableCollection(Of Parameter)
-        Return Nothing
-    End Function
-
     Private Function GetMenuMeasuresAllowedByCurrentPwdLevel() As ObservableCollection(Of MenuMeasure)
         Return Nothing
     End Function

@@ -97,6 +97,12 @@ Partial Public Class ChannelClass
             Select Case item.Type
                 Case QueueItem.ITEM_TYPE.MODEL_READ : readModel(item)
                 Case QueueItem.ITEM_TYPE.READ_STATUS, QueueItem.ITEM_TYPE.KEEP_ALIVE : readStatus(item)
+                Case QueueItem.ITEM_TYPE.PARAMETER_READ, QueueItem.ITEM_TYPE.PARAMETER_READ_ALL : readParameters(item)
+                Case QueueItem.ITEM_TYPE.PAR_AUTH_READ : send(item, readRegisters(RegisterMap.PAR_AUTH, 1))
+                Case QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS, QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS_FLASHLOADER, QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS_PROJECT,
+                     QueueItem.ITEM_TYPE.PARAMETER_WRITE_CHECK_PASSWORDS, QueueItem.ITEM_TYPE.PARAMETER_WRITE_ALL_CHECK_PASSWORDS : readParameters(item, {RegisterMap.PSW_ENABLE, RegisterMap.PSW_USER, RegisterMap.PSW_ADVANCED})
+                Case QueueItem.ITEM_TYPE.PARAMETER_WRITE, QueueItem.ITEM_TYPE.PARAMETER_WRITE_ALL : writeParameters(item)
+                Case QueueItem.ITEM_TYPE.PARAMETER_RESET_TO_DEFAULT, QueueItem.ITEM_TYPE.COMMAND_SEND : send(item, writeRegisters(RegisterMap.COMMAND, {item.Command.Codice}))
                 Case Else : _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} No messages for {item.Type}")
             End Select
         Catch ex As Exception

@@ -90,9 +90,22 @@ Public Class Downloader
         End Using
     End Sub
 
+    ''' <summary>The model code, then a line per parameter: menu, description, value, unit.</summary>
     Public Shared Sub downloadParametersTxt(parameters As IEnumerable(Of Parameter), codiceModello As String, idModello As Long, fileName As String)
+        File.WriteAllLines(fileName, {codiceModello}.Concat(parameters.Select(Function(p) String.Join(vbTab, p.DescrizioneMenu, p.Descrizione, valueText(p, CultureInfo.InvariantCulture), p.UM))))
     End Sub
 
+    ''' <summary>For a fixed-width font: model, device, date, then the parameters in columns.</summary>
     Public Shared Sub downloadParametersTxtPrintable(parameters As IEnumerable(Of Parameter), codiceModello As String, idModello As Long, idDispositivo As Long, culture As String, fileName As String)
+        Dim format = CultureInfo.GetCultureInfo(If(culture, Model.DEFAULT_CULTURE))
+        Const COLUMNS = "{0,-20}{1,-36}{2,12}  {3}"
+        File.WriteAllLines(fileName, {$"Model: {codiceModello}    Device: {idDispositivo}    Date: {Date.Now.ToString("g", format)}", "", String.Format(COLUMNS, "Menu", "Description", "Value", "Unit")}.Concat(
+                           parameters.Select(Function(p) String.Format(COLUMNS, p.DescrizioneMenu, p.Descrizione, valueText(p, format), p.UM).TrimEnd())))
     End Sub
+
+    Private Shared Function valueText(parameter As Parameter, format As IFormatProvider) As String
+        If parameter.Valore Is Nothing Then Return String.Empty
+        Dim choice = parameter.Valori.FirstOrDefault(Function(v) v.Valore = parameter.Valore.Value)
+        Return If(choice IsNot Nothing, choice.Descrizione, parameter.Valore.Value.ToString($"F{parameter.Precisione}", format))
+    End Function
 End Class

@@ -98,4 +98,7 @@ Public Class QueueItem
     Public Property ComplexMeasure As ComplexMeasure
     Public Property BaseWaveFormAddress As Integer
     Public Property NumWaveFormToRead As Integer
+    ''' <summary>What the builders read from the database.</summary>
+    Public Property IdModello As Long
+    Public Property Culture As String
 End Class

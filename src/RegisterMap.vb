@@ -13,4 +13,13 @@ Public Module RegisterMap
     Public Const SERIAL_NUMBER As Integer = 1
     ''' <summary>Status: 1 = running, 0 = stopped or in alarm.</summary>
     Public Const STATUS As Integer = 10
+
+    ''' <summary>Passwords enabled (1), user and advanced passwords: parameters too.</summary>
+    Public Const PSW_ENABLE As Integer = 1900
+    Public Const PSW_USER As Integer = 1901
+    Public Const PSW_ADVANCED As Integer = 1902
+    ''' <summary>Write authorisation (Models.ParAuthValues).</summary>
+    Public Const PAR_AUTH As Integer = 1950
+    ''' <summary>The command (Codice) to run.</summary>
+    Public Const COMMAND As Integer = 1990
 End Module

@@ -371,3 +371,23 @@ INSERT INTO OfflineMeasureDescriptions (IdMisuraOffline, Culture, Descrizione) V
     (1, 'it-IT', 'Data e ora'),
     (2, 'en-US', 'Voltage L1-N'),
     (2, 'it-IT', 'Tensione L1-N');
+
+-- Parameters: of menus 2 and 3 (Tipo PSW: a password), commands
+INSERT INTO Enumerators (IdEnumeratore, Nome) VALUES (20, 'NominalFrequency');
+INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUES (20, 0, 'en-US', '50 Hz'), (20, 1, 'en-US', '60 Hz');
+
+INSERT INTO Parameters (IdParametro, IdMenuParametro, Indirizzo, NumeroRegistri, Formato, Scala, UM, Precisione, Tipo, ValoreMin, ValoreMax, IdEnumeratore, Ordine, LivelloPsw) VALUES
+    (20, 2, 1000, 1, 0, 10, 'V', 1, 'NUM', 100, 500, NULL, 1, 1),
+    (21, 2, 1001, 1, 1, 10, 'V', 1, 'NUM', -50, 50, NULL, 2, 1),
+    (22, 2, 1002, 2, 2, 1, 'kWh', 0, 'NUM', 0, 999999, NULL, 3, 1),
+    (23, 2, 1004, 1, 0, 1, '', 0, 'ENUM', 0, 1, 20, 4, 1),
+    (24, 3, 1010, 1, 0, 1, '', 0, 'NUM', 1, 247, NULL, 1, 0),
+    (25, 3, 1900, 1, 0, 1, '', 0, 'ENUM', 0, 1, 3, 2, 2),
+    (26, 3, 1901, 1, 0, 1, '', 0, 'PSW', 0, 9999, NULL, 3, 2),
+    (27, 3, 1902, 1, 0, 1, '', 0, 'PSW', 0, 9999, NULL, 4, 2);
+INSERT INTO ParameterDescriptions (IdParametro, Culture, Descrizione) VALUES (20, 'en-US', 'Nominal voltage'), (21, 'en-US', 'Voltage offset'),
+    (22, 'en-US', 'Energy counter preset'), (23, 'en-US', 'Nominal frequency'), (24, 'en-US', 'Modbus address'),
+    (25, 'en-US', 'Passwords enabled'), (26, 'en-US', 'User password'), (27, 'en-US', 'Advanced password');
+
+INSERT INTO Commands (IdComando, IdModello, Codice, RebootRequest, Ordine) VALUES (20, 1, 329, 1, 1), (21, 1, 100, 0, 2);
+INSERT INTO CommandDescriptions (IdComando, Culture, Descrizione) VALUES (20, 'en-US', 'Setup to default'), (21, 'en-US', 'Reset energy counters');

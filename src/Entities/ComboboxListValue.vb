@@ -1,2 +1,4 @@
 Public Class ComboboxListValue
+    Public Property Valore As Double
+    Public Property Descrizione As String
 End Class
