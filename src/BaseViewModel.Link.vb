@@ -184,6 +184,8 @@ Partial Public Class BaseViewModel
                 Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM_BASE_ADDRESS : manageWaveFormReadBaseAddress(item)
                 Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_HEADER_DATE_WAVEFORM : manageWaveFormHeaderDate(item)
                 Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM : manageWaveFormRead(item)
+                Case QueueItem.ITEM_TYPE.EVENT_READ : manageEventRead(item)
+                Case QueueItem.ITEM_TYPE.ALARM_READ : manageAlarmRead(item)
                 Case Else : _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} No handler for {item.Type}")
             End Select
         Catch ex As Exception

@@ -13,4 +13,12 @@ Public Module RegisterMap
     Public Const SERIAL_NUMBER As Integer = 1
     ''' <summary>Status: 1 = running, 0 = stopped or in alarm.</summary>
     Public Const STATUS As Integer = 10
+    ''' <summary>Count of the event records held.</summary>
+    Public Const EVENT_COUNT As Integer = 10000
+    ''' <summary>The event records, EVENT_RECORD_LENGTH registers each: the code, then the time in seconds since 1990 (UINT32).</summary>
+    Public Const EVENT_RECORDS As Integer = 10001
+    Public Const EVENT_RECORD_LENGTH As Integer = 3
+    ''' <summary>Alarm bits, ALARM_REGISTERS registers: bit n is bit n Mod 16 of register n \ 16 (set = active).</summary>
+    Public Const ALARM_BITS As Integer = 10500
+    Public Const ALARM_REGISTERS As Integer = 2
 End Module

@@ -371,3 +371,34 @@ INSERT INTO OfflineMeasureDescriptions (IdMisuraOffline, Culture, Descrizione) V
     (1, 'it-IT', 'Data e ora'),
     (2, 'en-US', 'Voltage L1-N'),
     (2, 'it-IT', 'Tensione L1-N');
+
+-- Events: texts of model 1's event codes and alarm bits
+INSERT INTO EventTexts (IdModello, Codice, Culture, Descrizione) VALUES
+    (1, 1, 'en-US', 'Power on'),
+    (1, 1, 'it-IT', 'Accensione'),
+    (1, 2, 'en-US', 'Power off'),
+    (1, 2, 'it-IT', 'Spegnimento'),
+    (1, 3, 'en-US', 'Parameters changed'),
+    (1, 3, 'it-IT', 'Parametri modificati'),
+    (1, 4, 'en-US', 'Alarm raised'),
+    (1, 4, 'it-IT', 'Allarme attivato'),
+    (1, 5, 'en-US', 'Alarm reset'),
+    (1, 5, 'it-IT', 'Allarme ripristinato'),
+    (1, 6, 'en-US', 'Clock set'),
+    (1, 6, 'it-IT', 'Orologio impostato');
+
+INSERT INTO AlarmTexts (IdModello, Bit, Culture, Descrizione) VALUES
+    (1, 0, 'en-US', 'Overvoltage'),
+    (1, 0, 'it-IT', 'Sovratensione'),
+    (1, 1, 'en-US', 'Undervoltage'),
+    (1, 1, 'it-IT', 'Sottotensione'),
+    (1, 2, 'en-US', 'Overcurrent'),
+    (1, 2, 'it-IT', 'Sovracorrente'),
+    (1, 3, 'en-US', 'Overtemperature'),
+    (1, 3, 'it-IT', 'Sovratemperatura'),
+    (1, 16, 'en-US', 'Low fuel level'),
+    (1, 16, 'it-IT', 'Livello carburante basso'),
+    (1, 17, 'en-US', 'Low oil pressure'),
+    (1, 17, 'it-IT', 'Bassa pressione olio'),
+    (1, 31, 'en-US', 'Emergency stop'),
+    (1, 31, 'it-IT', 'Arresto di emergenza');
