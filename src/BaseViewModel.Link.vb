@@ -103,7 +103,8 @@ Partial Public Class BaseViewModel
                     item.IdMenuMeasure = _menuMeasuresSelected.IdMenuMeasure
                     item.IdPageIndicators = _menuMeasuresSelected.IdMenuPagina
                 Case "Trend"
-                    item = New QueueItem(QueueItem.ITEM_TYPE.TREND_LOAD_MEASURES)
+                    If _chart Is Nothing Then Return
+                    item = New QueueItem(QueueItem.ITEM_TYPE.TREND_LOAD_MEASURES) With {.Chart = _chart}
                 Case Else
                     item = New QueueItem(QueueItem.ITEM_TYPE.READ_STATUS)
             End Select
@@ -126,6 +127,7 @@ Partial Public Class BaseViewModel
                     _requestQueue.enqueue(item)
                     Exit While
                 End If
+                item.Culture = Application.InteractionLayer.Culture
                 channelClass.execute(item)
                 _answerQueue.enqueue(item)
             Catch ex As Exception

@@ -91,23 +91,7 @@ Partial Public Class BaseViewModel
         Return Nothing
     End Function
 
-    Private Function buildPageIndicators(messages As List(Of ModbusProtocol.Message), pageIndicators As List(Of PageIndicator)) As String
-        Return String.Empty
-    End Function
-
     Private Function getParameters(queueItem As QueueItem, authenticated As Boolean) As ObservableCollection(Of Parameter)
         Return Nothing
-    End Function
-
-    Private Function GetMenuMeasuresAllowedByCurrentPwdLevel() As ObservableCollection(Of MenuMeasure)
-        Return Nothing
-    End Function
-
-    Private Function getMax(um As String) As Long
-        Return 0
-    End Function
-
-    Private Function getMin(um As String, max As Long) As Long
-        Return 0
     End Function
 End Class

@@ -97,6 +97,8 @@ Partial Public Class ChannelClass
             Select Case item.Type
                 Case QueueItem.ITEM_TYPE.MODEL_READ : readModel(item)
                 Case QueueItem.ITEM_TYPE.READ_STATUS, QueueItem.ITEM_TYPE.KEEP_ALIVE : readStatus(item)
+                Case QueueItem.ITEM_TYPE.PAGE_LOAD_MENU : readMenuMeasures(item)
+                Case QueueItem.ITEM_TYPE.TREND_LOAD_MEASURES : readChartMeasures(item)
                 Case Else : _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} No messages for {item.Type}")
             End Select
         Catch ex As Exception

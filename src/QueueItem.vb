@@ -87,6 +87,10 @@ Public Class QueueItem
     Public Property MeasuresOffline As ObservableCollection(Of MeasureOffline)
     Public Property IdMenuMeasure As Long
     Public Property IdPageIndicators As Long
+    ''' <summary>The chart whose measures TREND_LOAD_MEASURES reads.</summary>
+    Public Property Chart As Chart
+    ''' <summary>The user's culture (set by the worker): the texts of the measures read.</summary>
+    Public Property Culture As String
     Public Property ParameterMenuCode As Long = -1
     Public Property Parameters As ObservableCollection(Of Parameter)
     Public Property ParametersAll As Hashtable

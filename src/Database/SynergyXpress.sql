@@ -371,3 +371,32 @@ INSERT INTO OfflineMeasureDescriptions (IdMisuraOffline, Culture, Descrizione) V
     (1, 'it-IT', 'Data e ora'),
     (2, 'en-US', 'Voltage L1-N'),
     (2, 'it-IT', 'Tensione L1-N');
+
+-- Measures: the model's measures (registers 100-106), two measure menus (the second from the user
+-- password level), the page of indicators 1000 showing them all, a chart of the device.
+-- Power factor (UINT32): bit 31 the sign, bit 30 0 = inductive, bits 0-29 the value x 1000.
+INSERT INTO Enumerators (IdEnumeratore, Nome) VALUES (10, 'RunState');
+INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUES
+    (10, 0, 'en-US', 'Stopped'), (10, 0, 'it-IT', 'Fermo'), (10, 1, 'en-US', 'Running'), (10, 1, 'it-IT', 'In marcia');
+INSERT INTO Measures (IdMisura, IdModello, Indirizzo, NumeroRegistri, Formato, Scala, UM, Precisione, TipoIndicatore, FondoScala, IdEnumeratore) VALUES
+    (100, 1, 101, 1, 0, 10, 'V', 1, 'G', 500, NULL),
+    (101, 1, 102, 1, 0, 10, 'A', 1, 'R', NULL, NULL),
+    (102, 1, 103, 1, 0, 100, 'Hz', 2, 'L', NULL, NULL),
+    (103, 1, 104, 2, 2, 1000, '', 2, 'F', NULL, NULL),
+    (104, 1, 106, 1, 0, 1, '', 0, 'E', NULL, 10);
+INSERT INTO MeasureDescriptions (IdMisura, Culture, Descrizione, DescrizioneBreve) VALUES
+    (100, 'en-US', 'Voltage L2-N', 'V L2'), (100, 'it-IT', 'Tensione L2-N', 'V L2'),
+    (101, 'en-US', 'Current L1', 'I L1'), (101, 'it-IT', 'Corrente L1', 'I L1'),
+    (102, 'en-US', 'Frequency', 'Freq'), (102, 'it-IT', 'Frequenza', 'Freq'),
+    (103, 'en-US', 'Power factor', 'PF'), (103, 'it-IT', 'Fattore di potenza', 'FP'),
+    (104, 'en-US', 'Run state', 'State'), (104, 'it-IT', 'Stato di marcia', 'Stato');
+INSERT INTO MeasureMenus (IdMenuMeasure, IdModello, IdMenuPagina, Ordine, LivelloPsw) VALUES (1, 1, 0, 2, 0), (2, 1, 0, 3, 1);
+INSERT INTO MeasureMenuDescriptions (IdMenuMeasure, Culture, Descrizione) VALUES
+    (1, 'en-US', 'Voltages'), (1, 'it-IT', 'Tensioni'), (2, 'en-US', 'Power'), (2, 'it-IT', 'Potenza');
+INSERT INTO MeasureMenuItems (IdMenuMeasure, IdMisura, Ordine, NuovaRiga) VALUES
+    (1, 1, 1, 0), (1, 100, 2, 0), (2, 101, 1, 0), (2, 103, 2, 0), (2, 102, 3, 1), (2, 104, 4, 0);
+INSERT INTO IndicatorPages (IdPagina, IdMisura, TipoIndicatore, Ordine, NuovaRiga) VALUES
+    (1000, 100, 'G', 2, 0), (1000, 101, 'N', 3, 1), (1000, 103, 'F', 4, 0), (1000, 102, 'L', 5, 1), (1000, 104, 'E', 6, 0);
+INSERT INTO Charts (IdChart, IdDispositivo, Descrizione) VALUES (1, 1, 'Voltage and current');
+INSERT INTO ChartMeasures (IdChart, IdMisura, Ordine) VALUES (1, 1, 1), (1, 101, 2);
+INSERT INTO Resources (IdResource, Culture, Testo) VALUES ('Chart.Saved', 'en-US', 'Chart saved'), ('Chart.Saved', 'it-IT', 'Grafico salvato');

@@ -4,4 +4,5 @@
 Public Class MenuMeasure
     Public Property IdMenuMeasure As Long
     Public Property IdMenuPagina As Long
+    Public Property Descrizione As String
 End Class

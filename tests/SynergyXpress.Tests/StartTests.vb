@@ -54,7 +54,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub IndicatorPageOfTheDeviceModel()
-        Dim indicator = Assert.Single(Model.selectPaginaIndicatori(1, 1000))
+        Dim indicator = Model.selectPaginaIndicatori(1, 1000).First()
         Assert.Equal(1L, indicator.IdMisura)
         Assert.Equal("G", indicator.IndicatorType)
         Assert.Empty(Model.selectPaginaIndicatori(1, 1001))

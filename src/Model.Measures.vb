@@ -1,0 +1,93 @@
+Imports System.Reflection
+Imports Microsoft.Data.Sqlite
+
+Partial Public Class Model
+    ''' <summary>
+    ''' The measures of a menu in its order: its items (ids below 1000), else the page of indicators of its model.
+    ''' </summary>
+    Public Shared Function selectMisureMenu(idMenuMeasure As Long, idPageIndicators As Long, culture As String) As List(Of Measure)
+        Return selectMisure(If(idMenuMeasure < 1000, "MeasureMenuItems i JOIN Measures ms ON ms.IdMisura = i.IdMisura WHERE i.IdMenuMeasure = $menu",
+            "IndicatorPages i JOIN Measures ms ON ms.IdMisura = i.IdMisura WHERE i.IdPagina = $page AND ms.IdModello = (SELECT IdModello FROM MeasureMenus WHERE IdMenuMeasure = $menu)") &
+            " ORDER BY i.Ordine", "i.NuovaRiga, 0 AS Sel", culture, "$menu", idMenuMeasure, "$page", idPageIndicators)
+    End Function
+
+    ''' <summary>
+    ''' The measures of the device's model; IsSelected: those the chart plots.
+    ''' </summary>
+    Public Shared Function selectMisureDispositivo(idDispositivo As Long, idChart As Long, culture As String) As List(Of Measure)
+        Return selectMisure("Measures ms JOIN Devices d ON d.IdModello = ms.IdModello LEFT JOIN ChartMeasures i ON i.IdMisura = ms.IdMisura AND i.IdChart = $chart WHERE d.IdDispositivo = $device ORDER BY ms.IdMisura",
+                            "0 AS NuovaRiga, i.IdChart IS NOT NULL AS Sel", culture, "$device", idDispositivo, "$chart", idChart)
+    End Function
+
+    Private Shared Function selectMisure(fromWhere As String, newLineSelected As String, culture As String, ParamArray parameters As Object()) As List(Of Measure)
+        Return selectList($"SELECT ms.*, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura")} AS Testo, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura", "DescrizioneBreve")} AS Breve, i.Ordine, {newLineSelected} FROM {fromWhere}",
+            Function(r) New Measure With {
+                .IdMisura = CLng(r("IdMisura")), .Indirizzo = CInt(r("Indirizzo")), .NumeroRegistri = CInt(r("NumeroRegistri")), .Formato = CInt(r("Formato")),
+                .Scala = CDbl(r("Scala")), .UM = CStr(r("UM")), .Precisione = CInt(r("Precisione")), .TipoIndicatore = CStr(r("TipoIndicatore")),
+                .IndicatoreDefault = CStr(If(IsDBNull(r("IndicatoreDefault")), r("TipoIndicatore"), r("IndicatoreDefault"))),
+                .FondoScala = nullableLong(r("FondoScala")), .IdEnumeratore = nullableLong(r("IdEnumeratore")), .Descrizione = r("Testo").ToString(),
+                .DescrizioneBreve = r("Breve").ToString(), .Ordine = If(nullableLong(r("Ordine")), 0), .NuovaRiga = CLng(r("NuovaRiga")) <> 0, .IsSelected = CLng(r("Sel")) <> 0},
+            parameters.Concat(New Object() {"$culture", culture, "$defaultCulture", DEFAULT_CULTURE}).ToArray())
+    End Function
+
+    ''' <summary>
+    ''' The measure menus of the device's model up to a password level (0 everyone, 1 user, 2 advanced).
+    ''' </summary>
+    Public Shared Function selectMenuMisure(idDispositivo As Long, livelloPsw As Integer, culture As String) As List(Of MenuMeasure)
+        Return selectList($"SELECT m.IdMenuMeasure, m.IdMenuPagina, {textOf("MeasureMenuDescriptions", "IdMenuMeasure", "m.IdMenuMeasure")} FROM MeasureMenus m JOIN Devices d ON d.IdModello = m.IdModello WHERE d.IdDispositivo = $device AND m.LivelloPsw <= $level ORDER BY m.Ordine",
+            Function(r) New MenuMeasure With {.IdMenuMeasure = r.GetInt64(0), .IdMenuPagina = r.GetInt64(1), .Descrizione = r(2).ToString()},
+            "$device", idDispositivo, "$level", livelloPsw, "$culture", culture, "$defaultCulture", DEFAULT_CULTURE)
+    End Function
+
+    ''' <summary>
+    ''' The charts of a device, each with the measures of the device (IsSelected: plotted).
+    ''' </summary>
+    Public Shared Function selectCharts(idDispositivo As Long, culture As String) As List(Of Chart)
+        Return selectList("SELECT IdChart, Descrizione FROM Charts WHERE IdDispositivo = $device ORDER BY Descrizione",
+            Function(r) New Chart With {.IdChart = r.GetInt64(0), .IdDispositivo = idDispositivo, .Descrizione = r.GetString(1),
+                                        .Measures = selectMisureDispositivo(idDispositivo, r.GetInt64(0), culture)}, "$device", idDispositivo)
+    End Function
+
+    Private Shared Function selectList(Of T)(sql As String, read As Func(Of SqliteDataReader, T), ParamArray parameters As Object()) As List(Of T)
+        Try
+            Dim items As New List(Of T)
+            Using connection = openConnection()
+                Using reader = createCommand(connection, sql, parameters).ExecuteReader()
+                    While reader.Read()
+                        items.Add(read(reader))
+                    End While
+                End Using
+            End Using
+            Return items
+        Catch ex As Exception
+            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Inserts the chart when its IdChart is 0 (and sets the new id), else updates it; its measures: the selected ones.
+    ''' </summary>
+    Public Shared Sub saveChart(chart As Chart)
+        Try
+            Using connection = openConnection()
+                If chart.IdChart = 0 Then
+                    chart.IdChart = CLng(createCommand(connection, "INSERT INTO Charts (IdDispositivo, Descrizione) VALUES ($device, $name); SELECT last_insert_rowid();",
+                                                       "$device", chart.IdDispositivo, "$name", chart.Descrizione).ExecuteScalar())
+                Else
+                    createCommand(connection, "UPDATE Charts SET Descrizione = $name WHERE IdChart = $id; DELETE FROM ChartMeasures WHERE IdChart = $id;",
+                                  "$name", chart.Descrizione, "$id", chart.IdChart).ExecuteNonQuery()
+                End If
+                Dim order As Integer = 0
+                For Each measure In chart.Measures.Where(Function(m) m.IsSelected)
+                    order += 1
+                    createCommand(connection, "INSERT INTO ChartMeasures (IdChart, IdMisura, Ordine) VALUES ($id, $measure, $order)",
+                                  "$id", chart.IdChart, "$measure", measure.IdMisura, "$order", order).ExecuteNonQuery()
+                Next
+            End Using
+        Catch ex As Exception
+            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
+            Throw
+        End Try
+    End Sub
+End Class
