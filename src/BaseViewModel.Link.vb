@@ -103,7 +103,8 @@ Partial Public Class BaseViewModel
                     item.IdMenuMeasure = _menuMeasuresSelected.IdMenuMeasure
                     item.IdPageIndicators = _menuMeasuresSelected.IdMenuPagina
                 Case "Trend"
-                    item = New QueueItem(QueueItem.ITEM_TYPE.TREND_LOAD_MEASURES)
+                    If _chart Is Nothing Then Return
+                    item = New QueueItem(QueueItem.ITEM_TYPE.TREND_LOAD_MEASURES) With {.Chart = _chart}
                 Case Else
                     item = New QueueItem(QueueItem.ITEM_TYPE.READ_STATUS)
             End Select
@@ -126,7 +127,7 @@ Partial Public Class BaseViewModel
                     _requestQueue.enqueue(item)
                     Exit While
                 End If
-                If item.Culture Is Nothing Then item.Culture = _user.Culture
+                item.Culture = Application.InteractionLayer.Culture
                 If item.IdModello = 0 AndAlso _device IsNot Nothing Then item.IdModello = _device.IdModello
                 channelClass.execute(item)
                 _answerQueue.enqueue(item)
@@ -187,6 +188,8 @@ Partial Public Class BaseViewModel
                 Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM_BASE_ADDRESS : manageWaveFormReadBaseAddress(item)
                 Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_HEADER_DATE_WAVEFORM : manageWaveFormHeaderDate(item)
                 Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM : manageWaveFormRead(item)
+                Case QueueItem.ITEM_TYPE.EVENT_READ : manageEventRead(item)
+                Case QueueItem.ITEM_TYPE.ALARM_READ : manageAlarmRead(item)
                 Case Else : _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} No handler for {item.Type}")
             End Select
         Catch ex As Exception

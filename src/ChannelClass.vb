@@ -97,6 +97,10 @@ Partial Public Class ChannelClass
             Select Case item.Type
                 Case QueueItem.ITEM_TYPE.MODEL_READ : readModel(item)
                 Case QueueItem.ITEM_TYPE.READ_STATUS, QueueItem.ITEM_TYPE.KEEP_ALIVE : readStatus(item)
+                Case QueueItem.ITEM_TYPE.EVENT_READ : buildEventRead(item)
+                Case QueueItem.ITEM_TYPE.ALARM_READ : buildAlarmRead(item)
+                Case QueueItem.ITEM_TYPE.PAGE_LOAD_MENU : readMenuMeasures(item)
+                Case QueueItem.ITEM_TYPE.TREND_LOAD_MEASURES : readChartMeasures(item)
                 Case QueueItem.ITEM_TYPE.PARAMETER_READ, QueueItem.ITEM_TYPE.PARAMETER_READ_ALL : readParameters(item)
                 Case QueueItem.ITEM_TYPE.PAR_AUTH_READ : send(item, readRegisters(RegisterMap.PAR_AUTH, 1))
                 Case QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS, QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS_FLASHLOADER, QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS_PROJECT,

@@ -87,6 +87,10 @@ Public Class QueueItem
     Public Property MeasuresOffline As ObservableCollection(Of MeasureOffline)
     Public Property IdMenuMeasure As Long
     Public Property IdPageIndicators As Long
+    ''' <summary>The chart whose measures TREND_LOAD_MEASURES reads.</summary>
+    Public Property Chart As Chart
+    ''' <summary>The user's culture (set by the worker): the texts of the measures read.</summary>
+    Public Property Culture As String
     Public Property ParameterMenuCode As Long = -1
     Public Property Parameters As ObservableCollection(Of Parameter)
     Public Property ParametersAll As Hashtable
@@ -98,7 +102,6 @@ Public Class QueueItem
     Public Property ComplexMeasure As ComplexMeasure
     Public Property BaseWaveFormAddress As Integer
     Public Property NumWaveFormToRead As Integer
-    ''' <summary>What the builders read from the database.</summary>
+    ''' <summary>The model whose parameters the builders read (set by the worker).</summary>
     Public Property IdModello As Long
-    Public Property Culture As String
 End Class

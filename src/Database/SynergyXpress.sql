@@ -372,6 +372,66 @@ INSERT INTO OfflineMeasureDescriptions (IdMisuraOffline, Culture, Descrizione) V
     (2, 'en-US', 'Voltage L1-N'),
     (2, 'it-IT', 'Tensione L1-N');
 
+-- Events: texts of model 1's event codes and alarm bits
+INSERT INTO EventTexts (IdModello, Codice, Culture, Descrizione) VALUES
+    (1, 1, 'en-US', 'Power on'),
+    (1, 1, 'it-IT', 'Accensione'),
+    (1, 2, 'en-US', 'Power off'),
+    (1, 2, 'it-IT', 'Spegnimento'),
+    (1, 3, 'en-US', 'Parameters changed'),
+    (1, 3, 'it-IT', 'Parametri modificati'),
+    (1, 4, 'en-US', 'Alarm raised'),
+    (1, 4, 'it-IT', 'Allarme attivato'),
+    (1, 5, 'en-US', 'Alarm reset'),
+    (1, 5, 'it-IT', 'Allarme ripristinato'),
+    (1, 6, 'en-US', 'Clock set'),
+    (1, 6, 'it-IT', 'Orologio impostato');
+
+INSERT INTO AlarmTexts (IdModello, Bit, Culture, Descrizione) VALUES
+    (1, 0, 'en-US', 'Overvoltage'),
+    (1, 0, 'it-IT', 'Sovratensione'),
+    (1, 1, 'en-US', 'Undervoltage'),
+    (1, 1, 'it-IT', 'Sottotensione'),
+    (1, 2, 'en-US', 'Overcurrent'),
+    (1, 2, 'it-IT', 'Sovracorrente'),
+    (1, 3, 'en-US', 'Overtemperature'),
+    (1, 3, 'it-IT', 'Sovratemperatura'),
+    (1, 16, 'en-US', 'Low fuel level'),
+    (1, 16, 'it-IT', 'Livello carburante basso'),
+    (1, 17, 'en-US', 'Low oil pressure'),
+    (1, 17, 'it-IT', 'Bassa pressione olio'),
+    (1, 31, 'en-US', 'Emergency stop'),
+    (1, 31, 'it-IT', 'Arresto di emergenza');
+
+-- Measures: the model's measures (registers 100-106), two measure menus (the second from the user
+-- password level), the page of indicators 1000 showing them all, a chart of the device.
+-- Power factor (UINT32): bit 31 the sign, bit 30 0 = inductive, bits 0-29 the value x 1000.
+INSERT INTO Enumerators (IdEnumeratore, Nome) VALUES (10, 'RunState');
+INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUES
+    (10, 0, 'en-US', 'Stopped'), (10, 0, 'it-IT', 'Fermo'), (10, 1, 'en-US', 'Running'), (10, 1, 'it-IT', 'In marcia');
+INSERT INTO Measures (IdMisura, IdModello, Indirizzo, NumeroRegistri, Formato, Scala, UM, Precisione, TipoIndicatore, FondoScala, IdEnumeratore) VALUES
+    (100, 1, 101, 1, 0, 10, 'V', 1, 'G', 500, NULL),
+    (101, 1, 102, 1, 0, 10, 'A', 1, 'R', NULL, NULL),
+    (102, 1, 103, 1, 0, 100, 'Hz', 2, 'L', NULL, NULL),
+    (103, 1, 104, 2, 2, 1000, '', 2, 'F', NULL, NULL),
+    (104, 1, 106, 1, 0, 1, '', 0, 'E', NULL, 10);
+INSERT INTO MeasureDescriptions (IdMisura, Culture, Descrizione, DescrizioneBreve) VALUES
+    (100, 'en-US', 'Voltage L2-N', 'V L2'), (100, 'it-IT', 'Tensione L2-N', 'V L2'),
+    (101, 'en-US', 'Current L1', 'I L1'), (101, 'it-IT', 'Corrente L1', 'I L1'),
+    (102, 'en-US', 'Frequency', 'Freq'), (102, 'it-IT', 'Frequenza', 'Freq'),
+    (103, 'en-US', 'Power factor', 'PF'), (103, 'it-IT', 'Fattore di potenza', 'FP'),
+    (104, 'en-US', 'Run state', 'State'), (104, 'it-IT', 'Stato di marcia', 'Stato');
+INSERT INTO MeasureMenus (IdMenuMeasure, IdModello, IdMenuPagina, Ordine, LivelloPsw) VALUES (1, 1, 0, 2, 0), (2, 1, 0, 3, 1);
+INSERT INTO MeasureMenuDescriptions (IdMenuMeasure, Culture, Descrizione) VALUES
+    (1, 'en-US', 'Voltages'), (1, 'it-IT', 'Tensioni'), (2, 'en-US', 'Power'), (2, 'it-IT', 'Potenza');
+INSERT INTO MeasureMenuItems (IdMenuMeasure, IdMisura, Ordine, NuovaRiga) VALUES
+    (1, 1, 1, 0), (1, 100, 2, 0), (2, 101, 1, 0), (2, 103, 2, 0), (2, 102, 3, 1), (2, 104, 4, 0);
+INSERT INTO IndicatorPages (IdPagina, IdMisura, TipoIndicatore, Ordine, NuovaRiga) VALUES
+    (1000, 100, 'G', 2, 0), (1000, 101, 'N', 3, 1), (1000, 103, 'F', 4, 0), (1000, 102, 'L', 5, 1), (1000, 104, 'E', 6, 0);
+INSERT INTO Charts (IdChart, IdDispositivo, Descrizione) VALUES (1, 1, 'Voltage and current');
+INSERT INTO ChartMeasures (IdChart, IdMisura, Ordine) VALUES (1, 1, 1), (1, 101, 2);
+INSERT INTO Resources (IdResource, Culture, Testo) VALUES ('Chart.Saved', 'en-US', 'Chart saved'), ('Chart.Saved', 'it-IT', 'Grafico salvato');
+
 -- Parameters: of menus 2 and 3 (Tipo PSW: a password), commands
 INSERT INTO Enumerators (IdEnumeratore, Nome) VALUES (20, 'NominalFrequency');
 INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUES (20, 0, 'en-US', '50 Hz'), (20, 1, 'en-US', '60 Hz');
