@@ -97,6 +97,19 @@ Partial Public Class ChannelClass
             Select Case item.Type
                 Case QueueItem.ITEM_TYPE.MODEL_READ : readModel(item)
                 Case QueueItem.ITEM_TYPE.READ_STATUS, QueueItem.ITEM_TYPE.KEEP_ALIVE : readStatus(item)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_CONFIGURATION : readLogConfiguration(item)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_SET_CLOCK : writeLogClock(item)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_SET_TYPE : writeLogSetting(item, RegisterMap.LOG_TYPE)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_SET_START_TYPE : writeLogSetting(item, RegisterMap.LOG_START_TYPE)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_SET_DAYLIGHT_SAVING_TIME : writeLogSetting(item, RegisterMap.LOG_DAYLIGHT_SAVING_TIME)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_SET_SYNC_WITH_CLOCK : writeLogSetting(item, RegisterMap.LOG_SYNC_WITH_CLOCK)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_WRITE_CONFIGURATION : writeLogConfiguration(item)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_SETTING_READING : readLogPointers(item)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READING : readLogRecords(item)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READING_BUILT_IN_MEMORY : readLogBuiltInMemory(item)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM_BASE_ADDRESS : send(item, readRegisters(RegisterMap.WAVEFORM_BASE_ADDRESS, 1))
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_HEADER_DATE_WAVEFORM : readWaveForms(item)
+                Case QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM : readWaveForms(item)
                 Case Else : _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} No messages for {item.Type}")
             End Select
         Catch ex As Exception

@@ -13,4 +13,27 @@ Public Module RegisterMap
     Public Const SERIAL_NUMBER As Integer = 1
     ''' <summary>Status: 1 = running, 0 = stopped or in alarm.</summary>
     Public Const STATUS As Integer = 10
+
+    ' Offline log: list ids (OfflineMeasures.IdElenco, 0 = empty), divisors (0: Scala), type, start
+    ' type, daylight saving, clock sync, interval h, m, s, store (1: store and restart), clock.
+    Public Const LOG_LIST_IDS As Integer = 7000
+    Public Const LOG_FACTORS As Integer = 7010
+    Public Const LOG_SLOTS As Integer = 10
+    Public Const LOG_TYPE As Integer = 7020
+    Public Const LOG_START_TYPE As Integer = 7021
+    Public Const LOG_DAYLIGHT_SAVING_TIME As Integer = 7022
+    Public Const LOG_SYNC_WITH_CLOCK As Integer = 7023
+    Public Const LOG_SAMPLING_INTERVAL As Integer = 7024
+    Public Const LOG_CLOCK As Integer = 7028
+    ' Records (a ring): count, registers per record, logging (1), oldest, newest, the record the
+    ' built-in memory loads before it is read, address of record 0. A record: time, measures
+    ' (2 registers each).
+    Public Const LOG_RECORD_COUNT As Integer = 7030
+    Public Const LOG_RECORD_INDEX As Integer = 7035
+    ' Waveforms: address of the first, count. Each: header (date), L1, L2, L3: a byte per register.
+    Public Const WAVEFORM_BASE_ADDRESS As Integer = 9000
+    Public Const WAVEFORM_COUNT As Integer = 9001
+    Public Const WAVEFORM_HEADER_LENGTH As Integer = 4
+    Public Const WAVEFORM_POINTS As Integer = 16
+    Public Const WAVEFORM_LENGTH As Integer = WAVEFORM_HEADER_LENGTH + 3 * WAVEFORM_POINTS
 End Module

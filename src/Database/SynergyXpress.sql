@@ -371,3 +371,16 @@ INSERT INTO OfflineMeasureDescriptions (IdMisuraOffline, Culture, Descrizione) V
     (1, 'it-IT', 'Data e ora'),
     (2, 'en-US', 'Voltage L1-N'),
     (2, 'it-IT', 'Tensione L1-N');
+
+-- Offline log: the measures the stand-in logs (list ids 3-5), the sampling intervals (s)
+INSERT INTO OfflineMeasures (IdMisuraOffline, IdModello, IdElenco, IdMisura, IndiceMisura, Lunghezza, Formato, Scala, Precisione)
+    VALUES (30, 1, 3, NULL, 3, 2, 2, 100, 2), (31, 1, 4, NULL, 4, 2, 3, 10, 1), (32, 1, 5, NULL, 5, 2, 2, 100, 2);
+
+INSERT INTO OfflineMeasureDescriptions (IdMisuraOffline, Culture, Descrizione) VALUES
+    (30, 'en-US', 'Current L1'), (30, 'it-IT', 'Corrente L1'), (31, 'en-US', 'Active power'), (31, 'it-IT', 'Potenza attiva'),
+    (32, 'en-US', 'Frequency'), (32, 'it-IT', 'Frequenza');
+
+INSERT INTO Enumerators (IdEnumeratore, Nome) VALUES (30, 'SamplingInterval');
+
+INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUES
+    (30, 10, 'en-US', '10 s'), (30, 60, 'en-US', '1 min'), (30, 300, 'en-US', '5 min'), (30, 900, 'en-US', '15 min'), (30, 3600, 'en-US', '1 h');
