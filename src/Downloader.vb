@@ -105,7 +105,6 @@ Public Class Downloader
 
     Private Shared Function valueText(parameter As Parameter, format As IFormatProvider) As String
         If parameter.Valore Is Nothing Then Return String.Empty
-        Dim choice = parameter.Valori.FirstOrDefault(Function(v) v.Valore = parameter.Valore.Value)
-        Return If(choice IsNot Nothing, choice.Descrizione, parameter.Valore.Value.ToString($"F{parameter.Precisione}", format))
+        Return If(parameter.Valori.FirstOrDefault(Function(v) v.Key = parameter.Valore.Value).Value, parameter.Valore.Value.ToString($"F{parameter.Precisione}", format))
     End Function
 End Class

@@ -15,7 +15,7 @@ Partial Public Class Model
                         .NumeroRegistri = reader("NumeroRegistri"), .Formato = reader("Formato"), .Scala = reader("Scala"), .UM = reader("UM"), .Precisione = reader("Precisione"),
                         .Tipo = reader("Tipo"), .ValoreMin = nullableDouble(reader("ValoreMin")), .ValoreMax = nullableDouble(reader("ValoreMax")),
                         .LivelloPsw = reader("LivelloPsw"), .Valori = reader("Valori").ToString().Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).
-                            Select(Function(v) New ComboboxListValue With {.Valore = v.Split("="c)(0), .Descrizione = v.Substring(v.IndexOf("="c) + 1)}).ToList()})
+                            Select(Function(v) New KeyValuePair(Of Double, String)(v.Split("="c)(0), v.Substring(v.IndexOf("="c) + 1))).ToList()})
                 End While
             End Using
             Return parameters

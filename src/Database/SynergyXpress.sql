@@ -432,6 +432,19 @@ INSERT INTO Charts (IdChart, IdDispositivo, Descrizione) VALUES (1, 1, 'Voltage 
 INSERT INTO ChartMeasures (IdChart, IdMisura, Ordine) VALUES (1, 1, 1), (1, 101, 2);
 INSERT INTO Resources (IdResource, Culture, Testo) VALUES ('Chart.Saved', 'en-US', 'Chart saved'), ('Chart.Saved', 'it-IT', 'Grafico salvato');
 
+-- Offline log: the measures the stand-in logs (list ids 3-5), the sampling intervals (s)
+INSERT INTO OfflineMeasures (IdMisuraOffline, IdModello, IdElenco, IdMisura, IndiceMisura, Lunghezza, Formato, Scala, Precisione)
+    VALUES (30, 1, 3, NULL, 3, 2, 2, 100, 2), (31, 1, 4, NULL, 4, 2, 3, 10, 1), (32, 1, 5, NULL, 5, 2, 2, 100, 2);
+
+INSERT INTO OfflineMeasureDescriptions (IdMisuraOffline, Culture, Descrizione) VALUES
+    (30, 'en-US', 'Current L1'), (30, 'it-IT', 'Corrente L1'), (31, 'en-US', 'Active power'), (31, 'it-IT', 'Potenza attiva'),
+    (32, 'en-US', 'Frequency'), (32, 'it-IT', 'Frequenza');
+
+INSERT INTO Enumerators (IdEnumeratore, Nome) VALUES (30, 'SamplingInterval');
+
+INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUES
+    (30, 10, 'en-US', '10 s'), (30, 60, 'en-US', '1 min'), (30, 300, 'en-US', '5 min'), (30, 900, 'en-US', '15 min'), (30, 3600, 'en-US', '1 h');
+
 -- Parameters: of menus 2 and 3 (Tipo PSW: a password), commands
 INSERT INTO Enumerators (IdEnumeratore, Nome) VALUES (20, 'NominalFrequency');
 INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUES (20, 0, 'en-US', '50 Hz'), (20, 1, 'en-US', '60 Hz');

@@ -12,7 +12,7 @@ Public Class Parameter
     Public Property ValoreMin As Double?
     Public Property ValoreMax As Double?
     Public Property LivelloPsw As Integer
-    Public Property Valori As List(Of ComboboxListValue)
+    Public Property Valori As List(Of KeyValuePair(Of Double, String))
     Public Property IsEditable As Boolean
 
     Private _valore As Double?
