@@ -121,6 +121,7 @@ Partial Public Class BaseViewModel
                         ' trip through ToString and CDate uses the current culture and drops
                         ' fractions of a second.
                         share = CDate(ModbusProtocol.Utility.convertToDate(0, queueItem.Messages(0).AnswerP.Buffer, 6 * 2).ToString)
+                        DeviceClock = share
                     End If
                 End If
             End If

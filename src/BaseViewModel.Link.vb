@@ -129,6 +129,7 @@ Partial Public Class BaseViewModel
                 End If
                 item.Culture = Application.InteractionLayer.Culture
                 If item.IdModello = 0 AndAlso _device IsNot Nothing Then item.IdModello = _device.IdModello
+                If item.IdDispositivo = 0 AndAlso _device IsNot Nothing Then item.IdDispositivo = _device.IdDispositivo
                 channelClass.execute(item)
                 _answerQueue.enqueue(item)
             Catch ex As Exception

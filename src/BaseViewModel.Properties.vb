@@ -86,8 +86,4 @@ Partial Public Class BaseViewModel
             RaisePropertyChanged("User")
         End Set
     End Property
-
-    Private Function loadSourceImage(path As String) As System.Windows.Media.ImageSource
-        Return Nothing
-    End Function
 End Class

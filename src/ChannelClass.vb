@@ -120,6 +120,16 @@ Partial Public Class ChannelClass
                      QueueItem.ITEM_TYPE.PARAMETER_WRITE_CHECK_PASSWORDS, QueueItem.ITEM_TYPE.PARAMETER_WRITE_ALL_CHECK_PASSWORDS : readParameters(item, {RegisterMap.PSW_ENABLE, RegisterMap.PSW_USER, RegisterMap.PSW_ADVANCED})
                 Case QueueItem.ITEM_TYPE.PARAMETER_WRITE, QueueItem.ITEM_TYPE.PARAMETER_WRITE_ALL : writeParameters(item)
                 Case QueueItem.ITEM_TYPE.PARAMETER_RESET_TO_DEFAULT, QueueItem.ITEM_TYPE.COMMAND_SEND : send(item, writeRegisters(RegisterMap.COMMAND, {item.Command.Codice}))
+                Case QueueItem.ITEM_TYPE.INFO_TEXT_READ : send(item, readRegisters(RegisterMap.INFO_TEXT, 160))
+                Case QueueItem.ITEM_TYPE.INFO_TEXT_WRITE : writeInfoText(item)
+                Case QueueItem.ITEM_TYPE.LOGO_READ : send(item, readRegisters(RegisterMap.LOGO, 1280))
+                Case QueueItem.ITEM_TYPE.LOGO_WRITE : writeLogo(item)
+                Case QueueItem.ITEM_TYPE.SENS_READ : readSensors(item)
+                Case QueueItem.ITEM_TYPE.SENS_WRITE : writeSensors(item)
+                Case QueueItem.ITEM_TYPE.THERM_PROT_READ : send(item, readRegisters(RegisterMap.THERMAL_PROTECTIONS, 256))
+                Case QueueItem.ITEM_TYPE.THERM_PROT_WRITE : writeProtections(item)
+                Case QueueItem.ITEM_TYPE.READ_CLOCK_DEVICE : send(item, readRegisters(RegisterMap.CLOCK, 6))
+                Case QueueItem.ITEM_TYPE.SET_CLOCK_DEVICE : setClock(item)
                 Case Else : _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} No messages for {item.Type}")
             End Select
         Catch ex As Exception

@@ -75,6 +75,8 @@ Public Class QueueItem
     Public Property NextItem As ITEM_TYPE
     Public Property ProjectItems As ProjectItems
     Public Property FileName As String
+    ''' <summary>For the sensor lengths; the worker sets the current device when 0.</summary>
+    Public Property IdDispositivo As Long
     Public Property Messages As New List(Of ModbusProtocol.Message)
     Public Property ActionType As ACTION_TYPE
     Public Property NumMeasures As Integer

@@ -52,4 +52,14 @@ Public Module RegisterMap
     Public Const WAVEFORM_HEADER_LENGTH As Integer = 4
     Public Const WAVEFORM_POINTS As Integer = 16
     Public Const WAVEFORM_LENGTH As Integer = WAVEFORM_HEADER_LENGTH + 3 * WAVEFORM_POINTS
+
+    ''' <summary>Project files (see ChannelClass.Project and device.txt).</summary>
+    Public Const INFO_TEXT As Integer = 2000
+    Public Const LOGO As Integer = 2200
+    Public Const SENSOR_TABLES As Integer = 3500
+    Public Const SENSOR_LABELS As Integer = 4800
+    Public Const THERMAL_PROTECTIONS As Integer = 5000
+    ''' <summary>Clock: year, month, day, hour, minute, second; CLOCK_UPDATE = 1: the device takes that time.</summary>
+    Public Const CLOCK As Integer = 5300
+    Public Const CLOCK_UPDATE As Integer = 5306
 End Module
