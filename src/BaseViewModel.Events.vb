@@ -44,27 +44,11 @@ Partial Public Class BaseViewModel
     End Property
 
     Private Sub openEvents()
-        readFromDevice(QueueItem.ITEM_TYPE.EVENT_READ)
+        sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.EVENT_READ), True)
     End Sub
 
     Private Sub openAlarms()
-        readFromDevice(QueueItem.ITEM_TYPE.ALARM_READ)
-    End Sub
-
-    ''' <summary>
-    ''' Queues a read of the device, connecting first when the link is closed.
-    ''' </summary>
-    Private Sub readFromDevice(type As QueueItem.ITEM_TYPE)
-        Try
-            _log.Info($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} {type}")
-            If _device Is Nothing Then Return
-            If Not _device.IsChannelOpen Then connect(ChannelClass.CX01_CONNECTION_SETTING.DEFAULT_CONNECTION, True)
-            If Not _device.IsChannelOpen Then Return
-            IsBusy = True
-            _requestQueue.enqueue(New QueueItem(type))
-        Catch ex As Exception
-            _log.Error($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-        End Try
+        sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.ALARM_READ), True)
     End Sub
 
     Private Sub manageEventRead(queueItem As QueueItem)

@@ -73,6 +73,18 @@ Partial Public Class BaseViewModel
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Queues a request to the device, connecting first when the link is closed; nothing is queued
+    ''' when the link can't be opened. busy: the request's handler clears IsBusy.
+    ''' </summary>
+    Private Sub sendToDevice(item As QueueItem, busy As Boolean)
+        If _device Is Nothing Then Return
+        If Not _device.IsChannelOpen Then connect(ChannelClass.CX01_CONNECTION_SETTING.DEFAULT_CONNECTION, True)
+        If Not _device.IsChannelOpen Then Return
+        If busy Then IsBusy = True
+        _requestQueue.enqueue(item)
+    End Sub
+
     Private Sub onReconnect()
         disconnect(False)
         connect(ChannelClass.CX01_CONNECTION_SETTING.DEFAULT_CONNECTION, True)

@@ -57,10 +57,8 @@ Partial Public Class BaseViewModel
                     item.Index1 = CLng(parameter)
             End Select
 
-            If Not _device.IsChannelOpen Then connect(ChannelClass.CX01_CONNECTION_SETTING.DEFAULT_CONNECTION, True)
             ' The handlers of SET_CLOCK to SET_SYNC_WITH_CLOCK leave IsBusy as it is.
-            If type < ITEM_TYPE.LOG_OFFLINE_SET_CLOCK OrElse type > ITEM_TYPE.LOG_OFFLINE_SET_SYNC_WITH_CLOCK Then IsBusy = True
-            _requestQueue.enqueue(item)
+            sendToDevice(item, type < ITEM_TYPE.LOG_OFFLINE_SET_CLOCK OrElse type > ITEM_TYPE.LOG_OFFLINE_SET_SYNC_WITH_CLOCK)
         Catch ex As Exception
             _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
         End Try

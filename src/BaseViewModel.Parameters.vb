@@ -4,23 +4,12 @@ Imports Common
 
 ''' <summary>The parameters and commands screens and the user's password level.</summary>
 Partial Public Class BaseViewModel
-    Public ReadOnly Property WriteParameters As New DelegateCommand(Sub(p) If Parameters IsNot Nothing Then enqueueParameterRequest(New QueueItem(QueueItem.ITEM_TYPE.PAR_AUTH_READ) With {.IsSingleMenuParameterSent = True}))
-    Public ReadOnly Property WriteAllParameters As New DelegateCommand(Sub(p) enqueueParameterRequest(New QueueItem(QueueItem.ITEM_TYPE.PAR_AUTH_READ)))
-    Public ReadOnly Property ExportParametersTxt As New DelegateCommand(Sub(p) enqueueParameterRequest(New QueueItem(QueueItem.ITEM_TYPE.PARAMETER_READ_ALL) With {.ActionType = QueueItem.ACTION_TYPE.DOWNLOAD_TXT}))
-    Public ReadOnly Property ExportParametersPrintable As New DelegateCommand(Sub(p) enqueueParameterRequest(New QueueItem(QueueItem.ITEM_TYPE.PARAMETER_READ_ALL) With {.ActionType = QueueItem.ACTION_TYPE.DOWNLOAD_TXT_PRINTABLE}))
+    Public ReadOnly Property WriteParameters As New DelegateCommand(Sub(p) If Parameters IsNot Nothing Then sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.PAR_AUTH_READ) With {.IsSingleMenuParameterSent = True}, True))
+    Public ReadOnly Property WriteAllParameters As New DelegateCommand(Sub(p) sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.PAR_AUTH_READ), True))
+    Public ReadOnly Property ExportParametersTxt As New DelegateCommand(Sub(p) sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.PARAMETER_READ_ALL) With {.ActionType = QueueItem.ACTION_TYPE.DOWNLOAD_TXT}, True))
+    Public ReadOnly Property ExportParametersPrintable As New DelegateCommand(Sub(p) sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.PARAMETER_READ_ALL) With {.ActionType = QueueItem.ACTION_TYPE.DOWNLOAD_TXT_PRINTABLE}, True))
     Public ReadOnly Property ResetParametersToDefault As New DelegateCommand(Sub(p) onSendCommand(True))
     Public ReadOnly Property SendCommand As New DelegateCommand(Sub(p) onSendCommand(False))
-
-    Private Sub enqueueParameterRequest(item As QueueItem)
-        Try
-            If Not _device.IsChannelOpen Then connect(ChannelClass.CX01_CONNECTION_SETTING.DEFAULT_CONNECTION, True)
-            If Not _device.IsChannelOpen Then Return
-            IsBusy = True
-            _requestQueue.enqueue(item)
-        Catch ex As Exception
-            _log.Error($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-        End Try
-    End Sub
 
     Private Sub openParameters()
         If _device Is Nothing Then Return
@@ -34,7 +23,7 @@ Partial Public Class BaseViewModel
     Public Sub readMenuParameter(menu As MenuParameter)
         If menu Is Nothing OrElse (_menuSelected IsNot Nothing AndAlso _menuSelected.IdMenuParameter = menu.IdMenuParameter) Then Return
         ParametersAll.Remove(menu.IdMenuParameter)
-        enqueueParameterRequest(New QueueItem(If(_device.IsPswAvailable AndAlso Not _device.IsPswReadingFromDeviceComplete, QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS, QueueItem.ITEM_TYPE.PARAMETER_READ)) With {.ParameterMenuCode = menu.IdMenuParameter})
+        sendToDevice(New QueueItem(If(_device.IsPswAvailable AndAlso Not _device.IsPswReadingFromDeviceComplete, QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS, QueueItem.ITEM_TYPE.PARAMETER_READ)) With {.ParameterMenuCode = menu.IdMenuParameter}, True)
     End Sub
 
     Private Function getParameters(queueItem As QueueItem, authenticated As Boolean) As ObservableCollection(Of Parameter)
@@ -57,7 +46,7 @@ Partial Public Class BaseViewModel
     End Sub
 
     Private Sub openUtilityUser()
-        enqueueParameterRequest(New QueueItem(QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS))
+        sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS), True)
     End Sub
 
     Private Sub openCommands()
@@ -67,7 +56,7 @@ Partial Public Class BaseViewModel
     Private Sub onSendCommand(isReset As Boolean)
         Try
             Dim command = If(isReset, Model.selectComandi(_device.IdModello, Me.User.Culture).FirstOrDefault(Function(c) c.Codice = ID_COMANDO_SETUP_TO_DEFAULT.SETUP_DEFAULT_329), CommandSelected)
-            If command IsNot Nothing Then enqueueParameterRequest(New QueueItem(If(command.Codice = ID_COMANDO_SETUP_TO_DEFAULT.SETUP_DEFAULT_329, QueueItem.ITEM_TYPE.PARAMETER_RESET_TO_DEFAULT, QueueItem.ITEM_TYPE.COMMAND_SEND)) With {.Command = command})
+            If command IsNot Nothing Then sendToDevice(New QueueItem(If(command.Codice = ID_COMANDO_SETUP_TO_DEFAULT.SETUP_DEFAULT_329, QueueItem.ITEM_TYPE.PARAMETER_RESET_TO_DEFAULT, QueueItem.ITEM_TYPE.COMMAND_SEND)) With {.Command = command}, True)
         Catch ex As Exception
             _log.Error($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
         End Try

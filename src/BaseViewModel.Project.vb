@@ -32,14 +32,14 @@ Partial Public Class BaseViewModel
 
     Public ReadOnly Property ReadClock As DelegateCommand
         Get
-            If _readClock Is Nothing Then _readClock = New DelegateCommand(Sub(p) request(New QueueItem(QueueItem.ITEM_TYPE.READ_CLOCK_DEVICE)))
+            If _readClock Is Nothing Then _readClock = New DelegateCommand(Sub(p) sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.READ_CLOCK_DEVICE), False))
             Return _readClock
         End Get
     End Property
 
     Public ReadOnly Property SetClock As DelegateCommand
         Get
-            If _setClock Is Nothing Then _setClock = New DelegateCommand(Sub(p) request(New QueueItem(QueueItem.ITEM_TYPE.SET_CLOCK_DEVICE) With {.DateFrom = Date.Now, .NumAttemptsRetry = 0}))
+            If _setClock Is Nothing Then _setClock = New DelegateCommand(Sub(p) sendToDevice(New QueueItem(QueueItem.ITEM_TYPE.SET_CLOCK_DEVICE) With {.DateFrom = Date.Now, .NumAttemptsRetry = 0}, False))
             Return _setClock
         End Get
     End Property
@@ -71,14 +71,8 @@ Partial Public Class BaseViewModel
         If _device Is Nothing Then Return
         Dim items As New ProjectItems(types)
         IsBusy = True
-        request(New QueueItem(types(0)) With {.NextItem = items.getNextItem(types(0)), .ProjectItems = items,
-                .FileName = items.getFileName(_projectFolder, types(0))})
-    End Sub
-
-    Private Sub request(item As QueueItem)
-        If _device Is Nothing Then Return
-        If Not _device.IsChannelOpen Then connect(ChannelClass.CX01_CONNECTION_SETTING.DEFAULT_CONNECTION, True)
-        _requestQueue.enqueue(item)
+        sendToDevice(New QueueItem(types(0)) With {.NextItem = items.getNextItem(types(0)), .ProjectItems = items,
+                .FileName = items.getFileName(_projectFolder, types(0))}, True)
     End Sub
 
     Private Sub onAddFile()
