@@ -4,7 +4,7 @@ Imports Common
 
 ''' <summary>
 ''' The start of the view model: its queues, its user and its commands. Each Menu… command shows its
-''' screen (ViewName) and calls the open… partial method that the screen's own part implements.
+''' screen (ViewName) and calls the open… method of the screen's own part.
 ''' </summary>
 Partial Public Class BaseViewModel
 
@@ -15,74 +15,23 @@ Partial Public Class BaseViewModel
         _user = New User With {.Culture = Application.InteractionLayer.Culture}
         ParametersAll = New Hashtable
 
-        _menuHome = New DelegateCommand(Sub(p)
-                                            ViewName = "Home"
-                                            openHome()
-                                        End Sub)
-        _menuChannelNew = New DelegateCommand(Sub(p)
-                                                  ViewName = "Channel"
-                                                  openChannel(True)
-                                              End Sub)
-        _menuChannelView = New DelegateCommand(Sub(p)
-                                                   ViewName = "Channel"
-                                                   openChannel(False)
-                                               End Sub)
-        _menuDeviceNew = New DelegateCommand(Sub(p)
-                                                 ViewName = "Device"
-                                                 openDevice(True)
-                                             End Sub)
-        _menuDeviceView = New DelegateCommand(Sub(p)
-                                                  ViewName = "Device"
-                                                  openDevice(False)
-                                              End Sub)
-        _menuPageView = New DelegateCommand(Sub(p)
-                                                ViewName = "Monitoring"
-                                                openMonitoring()
-                                            End Sub)
-        _menuParameterView = New DelegateCommand(Sub(p)
-                                                     ViewName = "Parameters"
-                                                     openParameters()
-                                                 End Sub)
-        _menuLogView = New DelegateCommand(Sub(p)
-                                               ViewName = "Log"
-                                               openLog()
-                                           End Sub)
-        _menuChartNew = New DelegateCommand(Sub(p)
-                                                ViewName = "Chart"
-                                                openChart(True)
-                                            End Sub)
-        _menuChartView = New DelegateCommand(Sub(p)
-                                                 ViewName = "Chart"
-                                                 openChart(False)
-                                             End Sub)
-        _menuTrendView = New DelegateCommand(Sub(p)
-                                                 ViewName = "Trend"
-                                                 openTrend()
-                                             End Sub)
-        _menuCommandView = New DelegateCommand(Sub(p)
-                                                   ViewName = "Commands"
-                                                   openCommands()
-                                               End Sub)
-        _menuEventView = New DelegateCommand(Sub(p)
-                                                 ViewName = "Events"
-                                                 openEvents()
-                                             End Sub)
-        _menuAlarmView = New DelegateCommand(Sub(p)
-                                                 ViewName = "Alarms"
-                                                 openAlarms()
-                                             End Sub)
-        _menuUtilityUser = New DelegateCommand(Sub(p)
-                                                   ViewName = "UtilityUser"
-                                                   openUtilityUser()
-                                               End Sub)
-        _menuUtilityDriver = New DelegateCommand(Sub(p)
-                                                     ViewName = "UtilityDriver"
-                                                     openUtilityDriver()
-                                                 End Sub)
-        _menuUtilityCulture = New DelegateCommand(Sub(p)
-                                                      ViewName = "UtilityCulture"
-                                                      openUtilityCulture()
-                                                  End Sub)
+        _menuHome = showCommand("Home", Nothing)
+        _menuChannelNew = showCommand("Channel", Sub() openChannel(True))
+        _menuChannelView = showCommand("Channel", Sub() openChannel(False))
+        _menuDeviceNew = showCommand("Device", Sub() openDevice(True))
+        _menuDeviceView = showCommand("Device", Sub() openDevice(False))
+        _menuPageView = showCommand("Monitoring", AddressOf openMonitoring)
+        _menuParameterView = showCommand("Parameters", AddressOf openParameters)
+        _menuLogView = showCommand("Log", AddressOf openLog)
+        _menuChartNew = showCommand("Chart", Sub() openChart(True))
+        _menuChartView = showCommand("Chart", Sub() openChart(False))
+        _menuTrendView = showCommand("Trend", AddressOf openTrend)
+        _menuCommandView = showCommand("Commands", AddressOf openCommands)
+        _menuEventView = showCommand("Events", AddressOf openEvents)
+        _menuAlarmView = showCommand("Alarms", AddressOf openAlarms)
+        _menuUtilityUser = showCommand("UtilityUser", AddressOf openUtilityUser)
+        _menuUtilityDriver = showCommand("UtilityDriver", AddressOf openUtilityDriver)
+        _menuUtilityCulture = showCommand("UtilityCulture", AddressOf openUtilityCulture)
 
         _cancel = New DelegateCommand(Sub(p) onCancel())
         _reconnect = New DelegateCommand(Sub(p) onReconnect())
@@ -97,57 +46,15 @@ Partial Public Class BaseViewModel
         initLink()
     End Sub
 
-#Region "Implemented by the parts of each screen"
-    Partial Private Sub openHome()
-    End Sub
-    Partial Private Sub openChannel(isNew As Boolean)
-    End Sub
-    Partial Private Sub openDevice(isNew As Boolean)
-    End Sub
-    Partial Private Sub openMonitoring()
-    End Sub
-    Partial Private Sub openParameters()
-    End Sub
-    Partial Private Sub openLog()
-    End Sub
-    Partial Private Sub openChart(isNew As Boolean)
-    End Sub
-    Partial Private Sub openTrend()
-    End Sub
-    Partial Private Sub openCommands()
-    End Sub
-    Partial Private Sub openEvents()
-    End Sub
-    Partial Private Sub openAlarms()
-    End Sub
-    Partial Private Sub openUtilityUser()
-    End Sub
-    Partial Private Sub openUtilityDriver()
-    End Sub
-    Partial Private Sub openUtilityCulture()
-    End Sub
-    Partial Private Sub onCancel()
-    End Sub
-    Partial Private Sub onReconnect()
-    End Sub
-    Partial Private Sub onSetUserLevelPassword(parameter As Object)
-    End Sub
-    Partial Private Sub onAddFile()
-    End Sub
-    Partial Private Sub onAddAllFiles()
-    End Sub
-    Partial Private Sub onRemoveFile()
-    End Sub
-    Partial Private Sub onRemoveAllFiles()
-    End Sub
-    Partial Private Sub onCancelFileSelector()
-    End Sub
-    Partial Private Sub onOKFileSelector()
-    End Sub
-    ''' <summary>The link to the device (queues, worker, refresh timer).</summary>
-    Partial Private Sub initLink()
-    End Sub
-#End Region
+    ''' <summary>
+    ''' A Menu… command: shows the screen viewName, then lets its part load it.
+    ''' </summary>
+    Private Function showCommand(viewName As String, open As Action) As DelegateCommand
+        Return New DelegateCommand(Sub(p)
+                                       Me.ViewName = viewName
+                                       If open IsNot Nothing Then open()
+                                   End Sub)
+    End Function
 
     ''' <summary>
     ''' The project folders: Repository (holding void.bmp) and Repository\&lt;device id&gt; for the device's files.
