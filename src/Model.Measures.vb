@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports Microsoft.Data.Sqlite
-
 Partial Public Class Model
     ''' <summary>
     ''' The measures of a menu in its order: its items (ids below 1000), else the page of indicators of its model.
@@ -20,49 +17,32 @@ Partial Public Class Model
     End Function
 
     Private Shared Function selectMisure(fromWhere As String, newLineSelected As String, culture As String, ParamArray parameters As Object()) As List(Of Measure)
-        Return selectList($"SELECT ms.*, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura")} AS Testo, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura", "DescrizioneBreve")} AS Breve, i.Ordine, {newLineSelected} FROM {fromWhere}",
+        Return selectList(New List(Of Measure), $"SELECT ms.*, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura")} AS Testo, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura", "DescrizioneBreve")} AS Breve, i.Ordine, {newLineSelected} FROM {fromWhere}",
             Function(r) New Measure With {
                 .IdMisura = CLng(r("IdMisura")), .Indirizzo = CInt(r("Indirizzo")), .NumeroRegistri = CInt(r("NumeroRegistri")), .Formato = CInt(r("Formato")),
                 .Scala = CDbl(r("Scala")), .UM = CStr(r("UM")), .Precisione = CInt(r("Precisione")), .TipoIndicatore = CStr(r("TipoIndicatore")),
                 .IndicatoreDefault = CStr(If(IsDBNull(r("IndicatoreDefault")), r("TipoIndicatore"), r("IndicatoreDefault"))),
                 .FondoScala = nullableLong(r("FondoScala")), .IdEnumeratore = nullableLong(r("IdEnumeratore")), .Descrizione = r("Testo").ToString(),
                 .DescrizioneBreve = r("Breve").ToString(), .Ordine = If(nullableLong(r("Ordine")), 0), .NuovaRiga = CLng(r("NuovaRiga")) <> 0, .IsSelected = CLng(r("Sel")) <> 0},
-            parameters.Concat(New Object() {"$culture", culture, "$defaultCulture", DEFAULT_CULTURE}).ToArray())
+            withCulture(culture, parameters))
     End Function
 
     ''' <summary>
     ''' The measure menus of the device's model up to a password level (0 everyone, 1 user, 2 advanced).
     ''' </summary>
     Public Shared Function selectMenuMisure(idDispositivo As Long, livelloPsw As Integer, culture As String) As List(Of MenuMeasure)
-        Return selectList($"SELECT m.IdMenuMeasure, m.IdMenuPagina, {textOf("MeasureMenuDescriptions", "IdMenuMeasure", "m.IdMenuMeasure")} FROM MeasureMenus m JOIN Devices d ON d.IdModello = m.IdModello WHERE d.IdDispositivo = $device AND m.LivelloPsw <= $level ORDER BY m.Ordine",
+        Return selectList(New List(Of MenuMeasure), $"SELECT m.IdMenuMeasure, m.IdMenuPagina, {textOf("MeasureMenuDescriptions", "IdMenuMeasure", "m.IdMenuMeasure")} FROM MeasureMenus m JOIN Devices d ON d.IdModello = m.IdModello WHERE d.IdDispositivo = $device AND m.LivelloPsw <= $level ORDER BY m.Ordine",
             Function(r) New MenuMeasure With {.IdMenuMeasure = r.GetInt64(0), .IdMenuPagina = r.GetInt64(1), .Descrizione = r(2).ToString()},
-            "$device", idDispositivo, "$level", livelloPsw, "$culture", culture, "$defaultCulture", DEFAULT_CULTURE)
+            withCulture(culture, "$device", idDispositivo, "$level", livelloPsw))
     End Function
 
     ''' <summary>
     ''' The charts of a device, each with the measures of the device (IsSelected: plotted).
     ''' </summary>
     Public Shared Function selectCharts(idDispositivo As Long, culture As String) As List(Of Chart)
-        Return selectList("SELECT IdChart, Descrizione FROM Charts WHERE IdDispositivo = $device ORDER BY Descrizione",
+        Return selectList(New List(Of Chart), "SELECT IdChart, Descrizione FROM Charts WHERE IdDispositivo = $device ORDER BY Descrizione",
             Function(r) New Chart With {.IdChart = r.GetInt64(0), .IdDispositivo = idDispositivo, .Descrizione = r.GetString(1),
-                                        .Measures = selectMisureDispositivo(idDispositivo, r.GetInt64(0), culture)}, "$device", idDispositivo)
-    End Function
-
-    Private Shared Function selectList(Of T)(sql As String, read As Func(Of SqliteDataReader, T), ParamArray parameters As Object()) As List(Of T)
-        Try
-            Dim items As New List(Of T)
-            Using connection = openConnection()
-                Using reader = createCommand(connection, sql, parameters).ExecuteReader()
-                    While reader.Read()
-                        items.Add(read(reader))
-                    End While
-                End Using
-            End Using
-            Return items
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+                                        .Measures = selectMisureDispositivo(idDispositivo, r.GetInt64(0), culture)}, {"$device", idDispositivo})
     End Function
 
     ''' <summary>
@@ -86,7 +66,7 @@ Partial Public Class Model
                 Next
             End Using
         Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
+            logError(ex)
             Throw
         End Try
     End Sub

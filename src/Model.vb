@@ -1,6 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Reflection
+Imports System.Runtime.CompilerServices
 Imports Microsoft.Data.Sqlite
 
 ''' <summary>
@@ -31,6 +32,48 @@ Partial Public Class Model
             command.Parameters.AddWithValue(CStr(parameters(i)), If(parameters(i + 1), DBNull.Value))
         Next
         Return command
+    End Function
+
+    Private Shared Sub logError(ex As Exception, <CallerMemberName> Optional caller As String = Nothing)
+        _log.Error($"Model.{caller} {ex.Message}{vbCrLf}{ex.StackTrace}")
+    End Sub
+
+    ''' <summary>
+    ''' The first column of the first row of the select, or Nothing; on error logs it as the caller's and returns Nothing.
+    ''' </summary>
+    Private Shared Function selectValue(sql As String, parameters As Object(), <CallerMemberName> Optional caller As String = Nothing) As Object
+        Try
+            Using connection = openConnection(), command = createCommand(connection, sql, parameters)
+                Return command.ExecuteScalar()
+            End Using
+        Catch ex As Exception
+            logError(ex, caller)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Adds every row of the select, as read makes it, to items and returns them; on error logs it as the caller's and returns Nothing.
+    ''' </summary>
+    Private Shared Function selectList(Of T, C As ICollection(Of T))(items As C, sql As String, read As Func(Of SqliteDataReader, T), parameters As Object(), <CallerMemberName> Optional caller As String = Nothing) As C
+        Try
+            Using connection = openConnection(), command = createCommand(connection, sql, parameters), reader = command.ExecuteReader()
+                While reader.Read()
+                    items.Add(read(reader))
+                End While
+            End Using
+            Return items
+        Catch ex As Exception
+            logError(ex, caller)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The parameters with $culture and $defaultCulture added.
+    ''' </summary>
+    Private Shared Function withCulture(culture As String, ParamArray parameters As Object()) As Object()
+        Return parameters.Concat({"$culture", culture, "$defaultCulture", DEFAULT_CULTURE}).ToArray()
     End Function
 
     ''' <summary>
@@ -64,51 +107,24 @@ Partial Public Class Model
     End Sub
 
     Public Shared Function selectResource(id As String, culture As String) As String
-        Try
-            Using connection = openConnection()
-                Using command = createCommand(connection, "SELECT Testo FROM Resources WHERE IdResource = $id AND Culture IN ($culture, $defaultCulture) ORDER BY Culture = $culture DESC LIMIT 1",
-                                              "$id", id, "$culture", culture, "$defaultCulture", DEFAULT_CULTURE)
-                    Return CType(command.ExecuteScalar(), String)
-                End Using
-            End Using
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return CStr(selectValue("SELECT Testo FROM Resources WHERE IdResource = $id AND Culture IN ($culture, $defaultCulture) ORDER BY Culture = $culture DESC LIMIT 1",
+                                withCulture(culture, "$id", id)))
     End Function
 
     ''' <summary>
     ''' The description of a value of an enumerator, Nothing when the enumerator has no such value.
     ''' </summary>
     Public Shared Function selectEnumeratorDescription(idEnumerator As Long, value As Double, culture As String) As String
-        Try
-            Using connection = openConnection()
-                Using command = createCommand(connection, "SELECT Descrizione FROM EnumeratorValues WHERE IdEnumeratore = $id AND Valore = $value AND Culture IN ($culture, $defaultCulture) ORDER BY Culture = $culture DESC LIMIT 1",
-                                              "$id", idEnumerator, "$value", value, "$culture", culture, "$defaultCulture", DEFAULT_CULTURE)
-                    Return CType(command.ExecuteScalar(), String)
-                End Using
-            End Using
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return CStr(selectValue("SELECT Descrizione FROM EnumeratorValues WHERE IdEnumeratore = $id AND Valore = $value AND Culture IN ($culture, $defaultCulture) ORDER BY Culture = $culture DESC LIMIT 1",
+                                withCulture(culture, "$id", idEnumerator, "$value", value)))
     End Function
 
     ''' <summary>
     ''' The description of a value of a named list ("LogType", "LogStartType", "Stato").
     ''' </summary>
     Public Shared Function selectElencoDescrizione(culture As String, listName As String, value As Long) As String
-        Try
-            Using connection = openConnection()
-                Using command = createCommand(connection, "SELECT v.Descrizione FROM EnumeratorValues v JOIN Enumerators e ON e.IdEnumeratore = v.IdEnumeratore WHERE e.Nome = $name AND v.Valore = $value AND v.Culture IN ($culture, $defaultCulture) ORDER BY v.Culture = $culture DESC LIMIT 1",
-                                              "$name", listName, "$value", value, "$culture", culture, "$defaultCulture", DEFAULT_CULTURE)
-                    Return CType(command.ExecuteScalar(), String)
-                End Using
-            End Using
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return CStr(selectValue("SELECT v.Descrizione FROM EnumeratorValues v JOIN Enumerators e ON e.IdEnumeratore = v.IdEnumeratore WHERE e.Nome = $name AND v.Valore = $value AND v.Culture IN ($culture, $defaultCulture) ORDER BY v.Culture = $culture DESC LIMIT 1",
+                                withCulture(culture, "$name", listName, "$value", value)))
     End Function
 
     ''' <summary>
@@ -116,30 +132,19 @@ Partial Public Class Model
     ''' above 0 is the divisor the device logs that slot with; otherwise the table's Scala is used.
     ''' </summary>
     Public Shared Function selectMisuraOffline(idDispositivo As Long, idElenco As Long, fattore As Short, culture As String) As MeasureOffline
-        Try
-            Using connection = openConnection()
-                Using command = createCommand(connection, $"SELECT o.*, {textOf("OfflineMeasureDescriptions", "IdMisuraOffline", "o.IdMisuraOffline")} AS Testo FROM OfflineMeasures o JOIN Devices d ON d.IdModello = o.IdModello WHERE d.IdDispositivo = $idDispositivo AND o.IdElenco = $idElenco",
-                                              "$idDispositivo", idDispositivo, "$idElenco", idElenco, "$culture", culture, "$defaultCulture", DEFAULT_CULTURE)
-                    Using reader = command.ExecuteReader()
-                        If Not reader.Read() Then Return Nothing
-                        Return New MeasureOffline With {
-                            .IdDispositivo = idDispositivo,
-                            .IdMisura = If(nullableLong(reader("IdMisura")), 0L),
-                            .IdMisuraEnumeratore = nullableLong(reader("IdEnumeratore")),
-                            .IndiceMisura = CInt(reader("IndiceMisura")),
-                            .Lunghezza = CInt(reader("Lunghezza")),
-                            .Formato = CType(CInt(reader("Formato")), ModbusProtocol.Constants.DATA_FORMAT),
-                            .Mask = CStr(reader("Mask")),
-                            .Scala = If(fattore > 0, fattore, CDbl(reader("Scala"))),
-                            .Precisione = If(IsDBNull(reader("Precisione")), Nothing, reader("Precisione").ToString()),
-                            .Descrizione = If(IsDBNull(reader("Testo")), String.Empty, CStr(reader("Testo")))}
-                    End Using
-                End Using
-            End Using
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return selectList(New List(Of MeasureOffline), $"SELECT o.*, {textOf("OfflineMeasureDescriptions", "IdMisuraOffline", "o.IdMisuraOffline")} AS Testo FROM OfflineMeasures o JOIN Devices d ON d.IdModello = o.IdModello WHERE d.IdDispositivo = $idDispositivo AND o.IdElenco = $idElenco",
+            Function(r) New MeasureOffline With {
+                .IdDispositivo = idDispositivo,
+                .IdMisura = If(nullableLong(r("IdMisura")), 0L),
+                .IdMisuraEnumeratore = nullableLong(r("IdEnumeratore")),
+                .IndiceMisura = CInt(r("IndiceMisura")),
+                .Lunghezza = CInt(r("Lunghezza")),
+                .Formato = CType(CInt(r("Formato")), ModbusProtocol.Constants.DATA_FORMAT),
+                .Mask = CStr(r("Mask")),
+                .Scala = If(fattore > 0, fattore, CDbl(r("Scala"))),
+                .Precisione = If(IsDBNull(r("Precisione")), Nothing, r("Precisione").ToString()),
+                .Descrizione = If(IsDBNull(r("Testo")), String.Empty, CStr(r("Testo")))},
+            withCulture(culture, "$idDispositivo", idDispositivo, "$idElenco", idElenco))?.FirstOrDefault()
     End Function
 
     Private Const SELECT_DEVICE As String = "SELECT d.IdDispositivo, d.Descrizione, d.IdCanale, d.IdModello, m.CodiceModello, m.IsPswAvailable, m.ParAuthValues, " &
@@ -173,38 +178,11 @@ Partial Public Class Model
     End Function
 
     Public Shared Function selectDispositivoByIdDispositivo(idDispositivo As Long) As Device
-        Try
-            Using connection = openConnection()
-                Using command = createCommand(connection, $"{SELECT_DEVICE} WHERE d.IdDispositivo = $id", "$id", idDispositivo)
-                    Using reader = command.ExecuteReader()
-                        If Not reader.Read() Then Return Nothing
-                        Return readDevice(reader)
-                    End Using
-                End Using
-            End Using
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return selectList(New List(Of Device), $"{SELECT_DEVICE} WHERE d.IdDispositivo = $id", AddressOf readDevice, {"$id", idDispositivo})?.FirstOrDefault()
     End Function
 
     Public Shared Function selectDispositivi() As ObservableCollection(Of Device)
-        Try
-            Dim devices As New ObservableCollection(Of Device)
-            Using connection = openConnection()
-                Using command = createCommand(connection, $"{SELECT_DEVICE} ORDER BY d.Descrizione")
-                    Using reader = command.ExecuteReader()
-                        While reader.Read()
-                            devices.Add(readDevice(reader))
-                        End While
-                    End Using
-                End Using
-            End Using
-            Return devices
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return selectList(New ObservableCollection(Of Device), $"{SELECT_DEVICE} ORDER BY d.Descrizione", AddressOf readDevice, {})
     End Function
 
     ''' <summary>
@@ -226,7 +204,7 @@ Partial Public Class Model
                 End If
             End Using
         Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
+            logError(ex)
             Throw
         End Try
     End Sub
@@ -235,27 +213,9 @@ Partial Public Class Model
     ''' The indicators of a page (menus with id 1000 and above) for the device's model, in their order.
     ''' </summary>
     Public Shared Function selectPaginaIndicatori(idDispositivo As Long, idPageIndicators As Long) As List(Of PageIndicator)
-        Try
-            Dim indicators As New List(Of PageIndicator)
-            Using connection = openConnection()
-                Using command = createCommand(connection, "SELECT p.IdMisura, p.TipoIndicatore, p.Ordine, p.NuovaRiga FROM IndicatorPages p JOIN Measures ms ON ms.IdMisura = p.IdMisura JOIN Devices d ON d.IdModello = ms.IdModello WHERE d.IdDispositivo = $idDispositivo AND p.IdPagina = $idPagina ORDER BY p.Ordine",
-                                              "$idDispositivo", idDispositivo, "$idPagina", idPageIndicators)
-                    Using reader = command.ExecuteReader()
-                        While reader.Read()
-                            indicators.Add(New PageIndicator With {
-                                .IdMisura = CLng(reader("IdMisura")),
-                                .IndicatorType = CStr(reader("TipoIndicatore")),
-                                .IndicatorOrder = CInt(reader("Ordine")),
-                                .IndicatorNewLine = CLng(reader("NuovaRiga")) <> 0})
-                        End While
-                    End Using
-                End Using
-            End Using
-            Return indicators
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return selectList(New List(Of PageIndicator), "SELECT p.IdMisura, p.TipoIndicatore, p.Ordine, p.NuovaRiga FROM IndicatorPages p JOIN Measures ms ON ms.IdMisura = p.IdMisura JOIN Devices d ON d.IdModello = ms.IdModello WHERE d.IdDispositivo = $idDispositivo AND p.IdPagina = $idPagina ORDER BY p.Ordine",
+            Function(r) New PageIndicator With {.IdMisura = CLng(r("IdMisura")), .IndicatorType = CStr(r("TipoIndicatore")), .IndicatorOrder = CInt(r("Ordine")), .IndicatorNewLine = CLng(r("NuovaRiga")) <> 0},
+            {"$idDispositivo", idDispositivo, "$idPagina", idPageIndicators})
     End Function
 
     ''' <summary>
@@ -263,19 +223,10 @@ Partial Public Class Model
     ''' </summary>
     Public Shared Function selectMenuParametro(idDispositivo As Long, culture As String) As ObservableCollection(Of MenuParameter)
         Try
-            Dim menus As New List(Of Tuple(Of MenuParameter, Long?))
-            Using connection = openConnection()
-                Using command = createCommand(connection, $"SELECT m.IdMenuParametro, m.IdMenuPadre, {textOf("ParameterMenuDescriptions", "IdMenuParametro", "m.IdMenuParametro")} AS Testo FROM ParameterMenus m JOIN Devices d ON d.IdModello = m.IdModello WHERE d.IdDispositivo = $idDispositivo ORDER BY m.Ordine, m.IdMenuParametro",
-                                              "$idDispositivo", idDispositivo, "$culture", culture, "$defaultCulture", DEFAULT_CULTURE)
-                    Using reader = command.ExecuteReader()
-                        While reader.Read()
-                            menus.Add(Tuple.Create(New MenuParameter With {
-                                .IdMenuParameter = CLng(reader("IdMenuParametro")),
-                                .Descrizione = If(IsDBNull(reader("Testo")), String.Empty, CStr(reader("Testo")))}, nullableLong(reader("IdMenuPadre"))))
-                        End While
-                    End Using
-                End Using
-            End Using
+            Dim menus = selectList(New List(Of Tuple(Of MenuParameter, Long?)), $"SELECT m.IdMenuParametro, m.IdMenuPadre, {textOf("ParameterMenuDescriptions", "IdMenuParametro", "m.IdMenuParametro")} AS Testo FROM ParameterMenus m JOIN Devices d ON d.IdModello = m.IdModello WHERE d.IdDispositivo = $idDispositivo ORDER BY m.Ordine, m.IdMenuParametro",
+                Function(r) Tuple.Create(New MenuParameter With {.IdMenuParameter = CLng(r("IdMenuParametro")), .Descrizione = If(IsDBNull(r("Testo")), String.Empty, CStr(r("Testo")))}, nullableLong(r("IdMenuPadre"))),
+                withCulture(culture, "$idDispositivo", idDispositivo))
+            If menus Is Nothing Then Return Nothing
             Dim tree As New ObservableCollection(Of MenuParameter)
             For Each menu In menus
                 If menu.Item2 Is Nothing Then
@@ -286,7 +237,7 @@ Partial Public Class Model
             Next
             Return tree
         Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
+            logError(ex)
             Return Nothing
         End Try
     End Function
@@ -295,18 +246,9 @@ Partial Public Class Model
     ''' The id of the model whose numeric code the device answered with, or Nothing when no model has it.
     ''' </summary>
     Public Shared Function selectIdModelloByCodice(codiceNumerico As Long) As Long?
-        Try
-            Using connection = openConnection()
-                Using command = createCommand(connection, "SELECT IdModello FROM Models WHERE CodiceNumerico = $codice", "$codice", codiceNumerico)
-                    Dim id = command.ExecuteScalar()
-                    If id Is Nothing Then Return Nothing
-                    Return CLng(id)
-                End Using
-            End Using
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Dim id = selectValue("SELECT IdModello FROM Models WHERE CodiceNumerico = $codice", {"$codice", codiceNumerico})
+        If id Is Nothing Then Return Nothing
+        Return CLng(id)
     End Function
 
     Private Shared Function readChannel(reader As SqliteDataReader) As Channel
@@ -326,38 +268,11 @@ Partial Public Class Model
     End Function
 
     Public Shared Function selectCanaleByIdCanale(idCanale As Long) As Channel
-        Try
-            Using connection = openConnection()
-                Using command = createCommand(connection, "SELECT * FROM Channels WHERE IdCanale = $id", "$id", idCanale)
-                    Using reader = command.ExecuteReader()
-                        If Not reader.Read() Then Return Nothing
-                        Return readChannel(reader)
-                    End Using
-                End Using
-            End Using
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return selectList(New List(Of Channel), "SELECT * FROM Channels WHERE IdCanale = $id", AddressOf readChannel, {"$id", idCanale})?.FirstOrDefault()
     End Function
 
     Public Shared Function selectCanali() As ObservableCollection(Of Channel)
-        Try
-            Dim channels As New ObservableCollection(Of Channel)
-            Using connection = openConnection()
-                Using command = createCommand(connection, "SELECT * FROM Channels ORDER BY Descrizione")
-                    Using reader = command.ExecuteReader()
-                        While reader.Read()
-                            channels.Add(readChannel(reader))
-                        End While
-                    End Using
-                End Using
-            End Using
-            Return channels
-        Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
-            Return Nothing
-        End Try
+        Return selectList(New ObservableCollection(Of Channel), "SELECT * FROM Channels ORDER BY Descrizione", AddressOf readChannel, {})
     End Function
 
     ''' <summary>
@@ -382,7 +297,7 @@ Partial Public Class Model
                 End If
             End Using
         Catch ex As Exception
-            _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
+            logError(ex)
             Throw
         End Try
     End Sub
