@@ -1,8 +1,6 @@
-Imports System.IO
-Imports System.Net.Sockets
 Imports Xunit
 
-' The Channel and Device screens' jobs: saving channels and devices, and the model check.
+' The Channel and Device screens' jobs: saving channels and devices (the model check: ChannelClassTests).
 Public Class DevicesTests
     Public Sub New()
         TestDatabase.ensure()
@@ -40,25 +38,5 @@ Public Class DevicesTests
         Dim saved = Model.selectDispositivoByIdDispositivo(device.IdDispositivo)
         Assert.Equal("Test device 2", saved.Descrizione)
         Assert.Equal("SX100", saved.CodiceModello)
-    End Sub
-
-    <Fact>
-    Public Sub ModelCheckMapsTheCodeReadToTheModel()
-        Dim standIn As New DeviceStandIn.StandIn(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "device.txt"))
-        Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        socket.Connect("127.0.0.1", standIn.StartTcp(0))
-        Dim link As New ChannelClass(socket, New Channel With {.Tipo = Channel.CHANNEL_TYPE.TCP, .SlaveAddress = 1})
-        Dim known As New QueueItem(QueueItem.ITEM_TYPE.MODEL_READ)
-        Dim unknown As New QueueItem(QueueItem.ITEM_TYPE.MODEL_READ)
-        Try
-            link.execute(known)
-            standIn.setRegister(RegisterMap.MODEL_CODE, 4242)
-            link.execute(unknown)
-        Finally
-            link.closeConnection(False)
-            standIn.Stop()
-        End Try
-        Assert.Equal(CType(1, Long?), Model.selectIdModelloByCodice(known.Messages(0).AnswerP.Data))
-        Assert.Null(Model.selectIdModelloByCodice(unknown.Messages(0).AnswerP.Data))
     End Sub
 End Class

@@ -1,5 +1,3 @@
-Imports System.IO
-Imports System.Net.Sockets
 Imports ModbusProtocol
 Imports SynergyXpress.QueueItem
 Imports SynergyXpress.RegisterMap
@@ -7,26 +5,10 @@ Imports Xunit
 
 ' The offline log requests of ChannelClass against the device stand-in.
 Public Class LogTests
-    Private Shared Sub execute(ParamArray items As QueueItem())
-        Dim standIn As New DeviceStandIn.StandIn(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "device.txt"))
-        Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        socket.Connect("127.0.0.1", standIn.StartTcp(0))
-        Dim link As New ChannelClass(socket, New Channel With {.Tipo = Channel.CHANNEL_TYPE.TCP})
-        Try
-            For Each item In items
-                link.execute(item)
-            Next
-        Finally
-            link.closeConnection(False)
-            standIn.Stop()
-        End Try
-    End Sub
-
     <Fact>
     Public Sub ConfigurationReadGivesTheSevenMessagesInTheHandlersOrder()
-        TestDatabase.ensure()
         Dim item As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_CONFIGURATION)
-        execute(New QueueItem(ITEM_TYPE.LOG_OFFLINE_WRITE_CONFIGURATION) With {.Index1 = 3900}, item)
+        TestDevice.run(New QueueItem(ITEM_TYPE.LOG_OFFLINE_WRITE_CONFIGURATION) With {.Index1 = 3900}, item)
         Assert.Equal({LOG_LIST_IDS, LOG_FACTORS, LOG_TYPE, LOG_START_TYPE, LOG_DAYLIGHT_SAVING_TIME, LOG_SYNC_WITH_CLOCK, LOG_SAMPLING_INTERVAL}, item.Messages.Select(Function(m) m.Address))
         Assert.Equal({"Current L1", "Active power", "Frequency", Nothing}, Enumerable.Range(0, 4).Select(
             Function(i) Model.selectMisuraOffline(1, Utility.convertToLong(i * 2, item.Messages(0).AnswerP.Buffer, 2), 0, "en-US")?.Descrizione))
@@ -36,11 +18,11 @@ Public Class LogTests
     <Fact>
     Public Sub DateRangeReadingGivesTheRecordsInRange()
         Dim setting As New QueueItem(ITEM_TYPE.LOG_OFFLINE_SETTING_READING)
-        execute(setting)
+        TestDevice.run(setting)
         Dim day As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READING) With {.Index1 = setting.Messages(3).Value, .Index2 = setting.Messages(6).Value, .DateFrom = #3/14/2024#, .DateTo = #3/14/2024 23:59:59#}
         ' The record stamped 10:40 (out of order) is kept by its time.
         Dim hour As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READING) With {.Index1 = day.Index1, .Index2 = day.Index2, .DateFrom = #3/13/2024 10:30:00 AM#, .DateTo = #3/13/2024 11:30:00 AM#}
-        execute(day, hour)
+        TestDevice.run(day, hour)
         Assert.Equal(Enumerable.Range(8, 4).Select(Function(h) #3/14/2024#.AddHours(h)), day.Messages.Select(Function(m) Utility.fromS1990ToDate(m.AnswerP.Buffer, 0, 4)))
         Assert.Equal({#3/13/2024 10:40:00 AM#, #3/13/2024 11:00:00 AM#}, hour.Messages.Select(Function(m) Utility.fromS1990ToDate(m.AnswerP.Buffer, 0, 4)))
     End Sub
@@ -48,7 +30,7 @@ Public Class LogTests
     <Fact>
     Public Sub BuiltInMemoryReadingAlternatesRequestAndAnswer()
         Dim item As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READING_BUILT_IN_MEMORY)
-        execute(item)
+        TestDevice.run(item)
         Assert.Equal(24, item.Messages.Count)
         For i As Integer = 0 To item.Messages.Count - 1 Step 2
             Assert.True(item.Messages(i).isRequestAndAnswerEqual())
@@ -60,13 +42,13 @@ Public Class LogTests
     <Fact>
     Public Sub WaveFormBaseAddressHeaderAndDataReads()
         Dim base As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM_BASE_ADDRESS)
-        execute(base)
+        TestDevice.run(base)
         Dim address As Integer = base.Messages(0).AnswerP.Data
         Dim points As New ComplexMeasure With {.AnswerReadingLength = WAVEFORM_POINTS}
         Dim headers As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_HEADER_DATE_WAVEFORM) With {.BaseWaveFormAddress = address}
         Dim all As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM) With {.BaseWaveFormAddress = address, .NumWaveFormToRead = 255, .ComplexMeasure = points}
         Dim second As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM) With {.BaseWaveFormAddress = address, .NumWaveFormToRead = 2, .ComplexMeasure = points}
-        execute(headers, all, second)
+        TestDevice.run(headers, all, second)
         Assert.Equal({#3/12/2024 9:14:27 AM#, #3/13/2024 11:02:05 AM#}, headers.Messages.Skip(1).Select(Function(m) Utility.fromS1990ToDateWaveForm(m.AnswerP.Buffer, 0, 8)))
         Assert.Equal(7, all.Messages.Count)
         Assert.Equal(all.Messages.Skip(4).Select(Function(m) m.Address), second.Messages.Skip(1).Select(Function(m) m.Address))

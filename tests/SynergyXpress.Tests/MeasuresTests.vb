@@ -1,20 +1,14 @@
-Imports System.IO
-Imports System.Net.Sockets
 Imports Xunit
 
 ' The measure page and trend requests through ChannelClass against the device stand-in.
 Public Class MeasuresTests
-    Private Shared Function execute(item As QueueItem) As List(Of ModbusProtocol.Message)
+    Public Sub New()
         TestDatabase.ensure()
-        Dim standIn As New DeviceStandIn.StandIn(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "device.txt"))
-        Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        socket.Connect("127.0.0.1", standIn.StartTcp(0))
-        Dim link As New ChannelClass(socket, New Channel With {.Tipo = Channel.CHANNEL_TYPE.TCP, .SlaveAddress = 1})
+    End Sub
+
+    Private Shared Function execute(item As QueueItem) As List(Of ModbusProtocol.Message)
         item.Culture = "it-IT"
-        link.execute(item)
-        link.closeConnection(False)
-        standIn.Stop()
-        Return item.Messages
+        Return TestDevice.run(item)(0).Messages
     End Function
 
     <Fact>
@@ -40,7 +34,6 @@ Public Class MeasuresTests
 
     <Fact>
     Public Sub TrendReadsTheMeasuresOfTheChart()
-        TestDatabase.ensure()
         Dim messages = execute(New QueueItem(QueueItem.ITEM_TYPE.TREND_LOAD_MEASURES) With {.Chart = Model.selectCharts(1, "en-US").First(Function(c) c.IdChart = 1)})
 
         Assert.Equal({1, 101}, messages.Select(Function(m) m.MeasureId))
@@ -49,14 +42,12 @@ Public Class MeasuresTests
 
     <Fact>
     Public Sub MenusFollowThePasswordLevel()
-        TestDatabase.ensure()
         Assert.Equal({1000L, 1L}, Model.selectMenuMisure(1, 0, "en-US").Select(Function(m) m.IdMenuMeasure))
         Assert.Equal({"Panoramica", "Tensioni", "Potenza"}, Model.selectMenuMisure(1, 1, "it-IT").Select(Function(m) m.Descrizione))
     End Sub
 
     <Fact>
     Public Sub SavedChartKeepsItsChosenMeasures()
-        TestDatabase.ensure()
         Dim chart As New Chart With {.IdDispositivo = 1, .Descrizione = "Test", .Measures = Model.selectMisureDispositivo(1, 0, "en-US")}
         chart.Measures.ForEach(Sub(m) m.IsSelected = m.IdMisura = 100 OrElse m.IdMisura = 101)
         Model.saveChart(chart)

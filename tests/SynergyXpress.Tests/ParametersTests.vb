@@ -1,27 +1,15 @@
 Imports System.Collections.ObjectModel
 Imports System.IO
-Imports System.Net.Sockets
 Imports Xunit
 
 ' The parameter requests (menu 2, model 1) through ChannelClass against the device stand-in.
 Public Class ParametersTests
-    Implements IDisposable
-    Private ReadOnly _standIn As New DeviceStandIn.StandIn(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "device.txt"))
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _standIn.Stop()
-    End Sub
+    Private ReadOnly _device As DeviceStandIn.StandIn = TestDevice.standIn()
 
     Private Function run(item As QueueItem) As List(Of ModbusProtocol.Message)
-        TestDatabase.ensure()
-        Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        socket.Connect("127.0.0.1", _standIn.StartTcp(0))
-        Dim link As New ChannelClass(socket, New Channel With {.Tipo = Channel.CHANNEL_TYPE.TCP, .SlaveAddress = 1})
         item.IdModello = 1
         item.ParameterMenuCode = 2
-        link.execute(item)
-        link.closeConnection(False)
-        Return item.Messages
+        Return TestDevice.run(_device, item)(0).Messages
     End Function
 
     Private Function read(type As QueueItem.ITEM_TYPE) As List(Of Parameter)
@@ -40,7 +28,7 @@ Public Class ParametersTests
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() parameters(0).Valore = 600)
         Dim write = run(New QueueItem(QueueItem.ITEM_TYPE.PARAMETER_WRITE) With {.Parameters = New ObservableCollection(Of Parameter)(parameters)})
         Assert.Equal({True, True, True}, write.Select(Function(m) m.isRequestAndAnswerEqual()))
-        Assert.Equal({2305, 65516, 1, 4464, 0}, {1000, 1001, 1002, 1003, 1004}.Select(Function(a) _standIn.getRegister(a)))
+        Assert.Equal({2305, 65516, 1, 4464, 0}, {1000, 1001, 1002, 1003, 1004}.Select(Function(a) _device.getRegister(a)))
         Assert.Equal(New Double?() {230.5, -2.0, 70000.0, 0.0, 1.0, 1.0, 1234.0, 5678.0}, read(QueueItem.ITEM_TYPE.PARAMETER_READ_ALL).Select(Function(p) p.Valore))
     End Sub
 
@@ -52,9 +40,9 @@ Public Class ParametersTests
         Assert.Equal(1.0, run(New QueueItem(QueueItem.ITEM_TYPE.PAR_AUTH_READ))(0).Value)
         Dim commands = Model.selectComandi(1, "en-US")
         Assert.True(run(New QueueItem(QueueItem.ITEM_TYPE.COMMAND_SEND) With {.Command = commands(1)})(0).isRequestAndAnswerEqual())
-        Assert.Equal(100, _standIn.getRegister(RegisterMap.COMMAND))
+        Assert.Equal(100, _device.getRegister(RegisterMap.COMMAND))
         run(New QueueItem(QueueItem.ITEM_TYPE.PARAMETER_RESET_TO_DEFAULT) With {.Command = commands(0)})
-        Assert.Equal(329, _standIn.getRegister(RegisterMap.COMMAND))
+        Assert.Equal(329, _device.getRegister(RegisterMap.COMMAND))
     End Sub
 
     <Fact>

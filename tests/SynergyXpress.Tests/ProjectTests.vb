@@ -1,22 +1,10 @@
 Imports System.IO
-Imports System.Net.Sockets
 Imports Xunit
 Imports T = SynergyXpress.QueueItem.ITEM_TYPE
 
 ' Project files and clock: ChannelClass against the device stand-in (device.txt).
 Public Class ProjectTests
     Private ReadOnly folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "sx-" & Guid.NewGuid().ToString("N"))).FullName
-
-    Private Shared Function run(ParamArray items As QueueItem()) As QueueItem()
-        Dim standIn As New DeviceStandIn.StandIn(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "device.txt"))
-        Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        socket.Connect("127.0.0.1", standIn.StartTcp(0))
-        Dim link As New ChannelClass(socket, New Channel With {.Tipo = Channel.CHANNEL_TYPE.TCP, .SlaveAddress = 1})
-        Array.ForEach(items, AddressOf link.execute)
-        link.closeConnection(False)
-        standIn.Stop()
-        Return items
-    End Function
 
     Private Function items(ParamArray types As T()) As QueueItem()
         Return types.Select(Function(t) New QueueItem(t) With {.IdDispositivo = 1, .FileName = New ProjectItems().getFileName(folder, t)}).ToArray()
@@ -56,7 +44,7 @@ Public Class ProjectTests
         Dim page As New InfoPage With {.Row1 = "NEW PAGE", .Row8 = "last row of the page"}
         page.save(w(3).FileName)
 
-        Dim r = run(w.Concat(items(T.SENS_READ, T.LOGO_READ, T.THERM_PROT_READ, T.INFO_TEXT_READ)).ToArray()).Skip(4).ToArray()
+        Dim r = TestDevice.run(w.Concat(items(T.SENS_READ, T.LOGO_READ, T.THERM_PROT_READ, T.INFO_TEXT_READ)).ToArray()).Skip(4).ToArray()
 
         Assert.All(w.SelectMany(Function(i) i.Messages), Sub(m) Assert.True(m.isRequestAndAnswerEqual()))
         Assert.Equal({1280, 160, 1280, 256, 160}, {low(r(0)).Length, low(r(0), True).Length, low(r(1)).Length, low(r(2)).Length, low(r(3)).Length})
@@ -70,7 +58,7 @@ Public Class ProjectTests
     <Fact>
     Public Sub ClockSetThenReadGivesTheTimeSent()
         Dim sent As New Date(2025, 3, 4, 5, 6, 7)
-        Dim r = run(New QueueItem(T.SET_CLOCK_DEVICE) With {.DateFrom = sent}, New QueueItem(T.READ_CLOCK_DEVICE), New QueueItem(T.SET_CLOCK_DEVICE))
+        Dim r = TestDevice.run(New QueueItem(T.SET_CLOCK_DEVICE) With {.DateFrom = sent}, New QueueItem(T.READ_CLOCK_DEVICE), New QueueItem(T.SET_CLOCK_DEVICE))
         Assert.True(r(0).Messages(0).isRequestAndAnswerEqual())
         Dim clock = Function(m As ModbusProtocol.Message) ModbusProtocol.Utility.convertToDate(0, m.AnswerP.Buffer, 12)
         Assert.Equal({sent, sent}, {clock(r(0).Messages(2)), clock(r(1).Messages(0))})
