@@ -4,9 +4,20 @@ Imports FN = ModbusProtocol.Constants.MODBUS_FUNCTION
 Imports PR = ModbusProtocol.Constants.PROTOCOL
 Imports DF = ModbusProtocol.Constants.DATA_FORMAT
 
-' What the link tests against the device stand-in don't reach: answers the stand-in never gives,
-' and the conversions of the handlers.
 Public Class ModbusProtocolTests
+    <Fact>
+    Public Sub ReadRoundTripInEachFraming()
+        Dim rtu As New MB.Message(1, FN.f3_READHOLD_MULTIPLE_REGISTER, 0, 2) With {.Format = DF.UINT32, .ScaleFactor = 10}
+        Assert.Equal(New Byte() {1, 3, 0, 0, 0, 2, &HC4, &HB}, MB.ProtocolModbus.buildRequest(rtu, PR.RTU, 0))
+        Assert.True(MB.ProtocolModbus.parseAnswer(rtu, New Byte() {1, 3, 4, 0, 1, 0, 2, &H2A, &H32}, PR.RTU))
+        Assert.Equal(New Byte() {0, 1, 0, 2}, rtu.AnswerP.Buffer)
+        Assert.Equal(6553.8, rtu.Value.Value, 6)
+        Dim tcp As New MB.Message(17, FN.f4_READINPUT_REGISTER, 8, 1) With {.Format = DF.INT16}
+        Assert.Equal(New Byte() {0, 5, 0, 0, 0, 6, 17, 4, 0, 8, 0, 1}, MB.ProtocolModbus.buildRequest(tcp, PR.TCP, 5))
+        Assert.True(MB.ProtocolModbus.parseAnswer(tcp, New Byte() {0, 5, 0, 0, 0, 5, 17, 4, 2, &HFF, &HFE}, PR.TCP))
+        Assert.Equal(-2.0, tcp.Value.Value)
+    End Sub
+
     <Fact>
     Public Sub WriteEchoEqualsItsRequestOnly()
         Dim one As New MB.Message(1, FN.f6_WRITE_SINGLE_REGISTER, 1, New Integer() {3})
@@ -40,10 +51,15 @@ Public Class ModbusProtocolTests
     End Sub
 
     <Fact>
-    Public Sub BitFieldsAndSecondsSince1990()
+    Public Sub ConversionsOnHandMadeBytes()
+        Assert.Equal(&HFF34L, MB.Utility.convertToLong(1, New Byte() {9, &HFF, &H34}, 2))
+        Assert.Equal({-2, -2}, {MB.Utility.convertToInteger(0, New Byte() {&HFF, &HFE}, 2), MB.Utility.convertToInteger(0, New Byte() {&HFF, &HFF, &HFF, &HFE}, 4)})
+        Dim d As New Date(2024, 5, 6, 7, 8, 9)
+        Assert.Equal(d, MB.Utility.convertToDate(0, New Byte() {7, &HE8, 0, 5, 0, 6, 0, 7, 0, 8, 0, 9}, 12))
+        Assert.Equal(d, MB.Utility.fromS1990ToDate(New Byte() {&H40, &H99, &HE4, &H59}, 0, 4))
+        Assert.Equal(d, MB.Utility.fromS1990ToDateWaveForm(New Byte() {&HAA, &H40, &HBB, &H99, 0, &HE4, 0, &H59}, 0, 8))
+        Assert.Equal(&H4099E459L, MB.Utility.toS1990(d))
         Assert.Equal(CDbl(&H12), MB.Utility.applyMask(&HABCD1234L, 16, 24))
         Assert.Equal(CDbl(&HB), MB.Utility.applyMask(&HABCD1234L, 4, 28))
-        Assert.Equal(&H4099E459L, MB.Utility.toS1990(New Date(2024, 5, 6, 7, 8, 9)))
-        Assert.Equal(New Date(2024, 5, 6, 7, 8, 9), MB.Utility.fromS1990ToDate(New Byte() {&H40, &H99, &HE4, &H59}, 0, 4))
     End Sub
 End Class
