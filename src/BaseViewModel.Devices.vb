@@ -105,14 +105,20 @@ Partial Public Class BaseViewModel
     ''' new), so that the list can show it selected, then makes it the Channel.
     ''' </summary>
     Private Sub loadChannels(selected As Channel)
-        Dim list = Model.selectCanali()
-        If selected IsNot Nothing Then
-            Dim index = list.ToList().FindIndex(Function(c) c.IdCanale = selected.IdCanale)
-            If index >= 0 Then list(index) = selected Else list.Add(selected)
-        End If
-        Channels = list
+        Channels = withSelected(Model.selectCanali(), selected, Function(c) c.IdCanale = selected.IdCanale)
         If selected IsNot Nothing Then Channel = selected
     End Sub
+
+    ''' <summary>
+    ''' The list with selected in place of its row (isRow), or added when it has none.
+    ''' </summary>
+    Private Shared Function withSelected(Of T)(list As ObservableCollection(Of T), selected As T, isRow As Predicate(Of T)) As ObservableCollection(Of T)
+        If selected IsNot Nothing Then
+            Dim index = list.ToList().FindIndex(isRow)
+            If index >= 0 Then list(index) = selected Else list.Add(selected)
+        End If
+        Return list
+    End Function
 
     Private Sub onSaveChannel()
         Try
@@ -142,12 +148,7 @@ Partial Public Class BaseViewModel
     ''' new), then makes it the Device.
     ''' </summary>
     Private Sub loadDevices(selected As Device)
-        Dim list = Model.selectDispositivi()
-        If selected IsNot Nothing Then
-            Dim index = list.ToList().FindIndex(Function(d) d.IdDispositivo = selected.IdDispositivo)
-            If index >= 0 Then list(index) = selected Else list.Add(selected)
-        End If
-        Devices = list
+        Devices = withSelected(Model.selectDispositivi(), selected, Function(d) d.IdDispositivo = selected.IdDispositivo)
         If selected IsNot Nothing Then Device = selected
     End Sub
 
