@@ -14,8 +14,8 @@ Partial Public Class Model
     End Function
 
     Private Shared Function selectModelText(table As String, keyColumn As String, idModello As Long, key As Integer, culture As String) As String
-        Return CStr(selectValue($"SELECT Descrizione FROM {table} WHERE IdModello = $idModello AND {keyColumn} = $key AND Culture IN ($culture, $defaultCulture) ORDER BY Culture = $culture DESC LIMIT 1",
-                                withCulture(culture, "$idModello", idModello, "$key", key), $"selectModelText {table}"))
+        Return TryCast(selectValue($"SELECT {textOf(table, $"IdModello = $idModello AND {keyColumn}", "$key")}",
+                                   withCulture(culture, "$idModello", idModello, "$key", key), $"selectModelText {table}"), String)
     End Function
 
     ''' <summary>

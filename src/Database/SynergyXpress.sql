@@ -6,18 +6,10 @@
 -- A scale factor (Scala) divides the raw number read from the device.
 -- Password levels (LivelloPsw): 0 = everyone, 1 = user password, 2 = advanced password.
 
--- Cultures, users and the program's texts
+-- Cultures and the program's texts
 CREATE TABLE Cultures (
     Culture TEXT PRIMARY KEY,
     Descrizione TEXT NOT NULL
-);
-
-CREATE TABLE Users (
-    IdUser INTEGER PRIMARY KEY AUTOINCREMENT,
-    Nome TEXT NOT NULL,
-    Password TEXT,
-    LivelloPsw INTEGER NOT NULL DEFAULT 0,
-    Culture TEXT NOT NULL DEFAULT 'en-US' REFERENCES Cultures(Culture)
 );
 
 -- The text of a resource id (a number as text, e.g. '951') in a culture
@@ -93,7 +85,7 @@ CREATE TABLE EnumeratorValues (
 -- Measures of a model (read with functions 3/4 at Indirizzo, NumeroRegistri registers)
 -- TipoIndicatore: E enumerator label, L/B/S/C label, N circular gauge, G half-circular gauge,
 -- R horizontal bar, Z gauge with central zero, F capacitive/inductive gauge.
--- FondoScala: full scale of the indicator (NULL: from the unit); Mask: 'bit,count' of a bit field.
+-- FondoScala: full scale of the indicator (NULL: from the unit).
 CREATE TABLE Measures (
     IdMisura INTEGER PRIMARY KEY AUTOINCREMENT,
     IdModello INTEGER NOT NULL REFERENCES Models(IdModello),
@@ -106,8 +98,7 @@ CREATE TABLE Measures (
     TipoIndicatore TEXT NOT NULL DEFAULT 'L',
     FondoScala INTEGER,
     IndicatoreDefault TEXT,
-    IdEnumeratore INTEGER REFERENCES Enumerators(IdEnumeratore),
-    Mask TEXT NOT NULL DEFAULT ''
+    IdEnumeratore INTEGER REFERENCES Enumerators(IdEnumeratore)
 );
 
 CREATE TABLE MeasureDescriptions (
@@ -158,8 +149,7 @@ CREATE TABLE ParameterMenus (
     IdMenuParametro INTEGER PRIMARY KEY,
     IdModello INTEGER NOT NULL REFERENCES Models(IdModello),
     IdMenuPadre INTEGER REFERENCES ParameterMenus(IdMenuParametro),
-    Ordine INTEGER NOT NULL DEFAULT 0,
-    LivelloPsw INTEGER NOT NULL DEFAULT 0
+    Ordine INTEGER NOT NULL DEFAULT 0
 );
 
 CREATE TABLE ParameterMenuDescriptions (
@@ -182,11 +172,9 @@ CREATE TABLE Parameters (
     Tipo TEXT NOT NULL DEFAULT 'NUM',
     ValoreMin REAL,
     ValoreMax REAL,
-    ValoreDefault REAL,
     IdEnumeratore INTEGER REFERENCES Enumerators(IdEnumeratore),
     Ordine INTEGER NOT NULL DEFAULT 0,
-    LivelloPsw INTEGER NOT NULL DEFAULT 0,
-    SolaLettura INTEGER NOT NULL DEFAULT 0
+    LivelloPsw INTEGER NOT NULL DEFAULT 0
 );
 
 CREATE TABLE ParameterDescriptions (
@@ -226,8 +214,7 @@ CREATE TABLE Commands (
     IdModello INTEGER NOT NULL REFERENCES Models(IdModello),
     Codice INTEGER NOT NULL,
     RebootRequest INTEGER NOT NULL DEFAULT 0,
-    Ordine INTEGER NOT NULL DEFAULT 0,
-    LivelloPsw INTEGER NOT NULL DEFAULT 0
+    Ordine INTEGER NOT NULL DEFAULT 0
 );
 
 CREATE TABLE CommandDescriptions (
@@ -237,12 +224,11 @@ CREATE TABLE CommandDescriptions (
     PRIMARY KEY (IdComando, Culture)
 );
 
--- Charts (trends) of a device and the measures they plot; Campionamento in seconds
+-- Charts (trends) of a device and the measures they plot
 CREATE TABLE Charts (
     IdChart INTEGER PRIMARY KEY AUTOINCREMENT,
     IdDispositivo INTEGER NOT NULL REFERENCES Devices(IdDispositivo),
-    Descrizione TEXT NOT NULL,
-    Campionamento INTEGER NOT NULL DEFAULT 1
+    Descrizione TEXT NOT NULL
 );
 
 CREATE TABLE ChartMeasures (
@@ -272,8 +258,6 @@ CREATE TABLE AlarmTexts (
 -- Sample data ---------------------------------------------------------------------------------
 
 INSERT INTO Cultures (Culture, Descrizione) VALUES ('en-US', 'English'), ('it-IT', 'Italiano');
-
-INSERT INTO Users (IdUser, Nome, Password, LivelloPsw, Culture) VALUES (1, 'User', NULL, 0, 'en-US');
 
 INSERT INTO Resources (IdResource, Culture, Testo) VALUES
     ('243', 'en-US', 'Date and time'),
@@ -333,10 +317,10 @@ INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUE
     (3, 1, 'it-IT', 'Abilitato');
 
 -- A small parameter menu tree of the model (the parameters come with their issue)
-INSERT INTO ParameterMenus (IdMenuParametro, IdModello, IdMenuPadre, Ordine, LivelloPsw) VALUES
-    (1, 1, NULL, 1, 0),
-    (2, 1, 1, 1, 0),
-    (3, 1, 1, 2, 0);
+INSERT INTO ParameterMenus (IdMenuParametro, IdModello, IdMenuPadre, Ordine) VALUES
+    (1, 1, NULL, 1),
+    (2, 1, 1, 1),
+    (3, 1, 1, 2);
 
 INSERT INTO ParameterMenuDescriptions (IdMenuParametro, Culture, Descrizione) VALUES
     (1, 'en-US', 'Settings'),

@@ -7,9 +7,14 @@ Imports System.Windows.Shapes
 ''' The Offline log screen; it draws the selected waveform again when a read ends.
 ''' </summary>
 Class LogView
+    Private WithEvents _viewModel As BaseViewModel
+
     Private Sub onDataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
-        Dim viewModel = TryCast(e.NewValue, INotifyPropertyChanged)
-        If viewModel IsNot Nothing Then AddHandler viewModel.PropertyChanged, Sub(s, p) If p.PropertyName = "IsBusy" Then Dispatcher.BeginInvoke(Sub() drawWave())
+        _viewModel = TryCast(DataContext, BaseViewModel)
+    End Sub
+
+    Private Sub onViewModelChanged(sender As Object, e As PropertyChangedEventArgs) Handles _viewModel.PropertyChanged
+        If e.PropertyName = "IsBusy" Then Dispatcher.BeginInvoke(Sub() drawWave())
     End Sub
 
     Private Sub drawWave() Handles WaveFormList.SelectionChanged, WavePlot.SizeChanged

@@ -41,12 +41,6 @@ Public Class HidDevice
         End Get
     End Property
 
-    Public ReadOnly Property IsOpen As Boolean
-        Get
-            Return _socket IsNot Nothing
-        End Get
-    End Property
-
     Public Sub OpenDevice()
         Dim parts As String() = address().Split(":"c)
         _socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
