@@ -21,6 +21,8 @@ Partial Public Class BaseViewModel
     ''' </summary>
     Private Sub connect(setting As ChannelClass.CX01_CONNECTION_SETTING, keepOpen As Boolean)
         Try
+            ' The channel is the device's, also when it was picked or changed but not saved yet.
+            If _channel Is Nothing OrElse _channel.IdCanale <> _device.IdCanale Then _channel = Model.selectCanaleByIdCanale(_device.IdCanale)
             _log.Info($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {_channel.Tipo}")
             Select Case _channel.Tipo
                 Case Channel.CHANNEL_TYPE.SERIAL
@@ -75,13 +77,15 @@ Partial Public Class BaseViewModel
 
     ''' <summary>
     ''' Queues a request to the device, connecting first when the link is closed; nothing is queued
-    ''' when the link can't be opened. busy: the request's handler clears IsBusy.
+    ''' when the link can't be opened. busy: the request's handler clears IsBusy. A request queued
+    ''' ends the user's Cancel of those before it.
     ''' </summary>
     Private Sub sendToDevice(item As QueueItem, busy As Boolean)
         If _device Is Nothing Then Return
         If Not _device.IsChannelOpen Then connect(ChannelClass.CX01_CONNECTION_SETTING.DEFAULT_CONNECTION, True)
         If Not _device.IsChannelOpen Then Return
         If busy Then IsBusy = True
+        _isOperationCancelledByUser = False
         _requestQueue.enqueue(item)
     End Sub
 

@@ -90,8 +90,9 @@ Partial Public Class BaseViewModel
             If _device Is Nothing Then Return
             Dim deviceCharts As List(Of Chart) = Model.selectCharts(_device.IdDispositivo, Application.InteractionLayer.Culture)
             If isNew Then deviceCharts.Add(New Chart With {.IdDispositivo = _device.IdDispositivo, .Measures = Model.selectMisureDispositivo(_device.IdDispositivo, 0, Application.InteractionLayer.Culture)})
+            Dim chosenId As Long = If(_chart Is Nothing, -1, _chart.IdChart)
             Charts = deviceCharts
-            Chart = If(isNew, deviceCharts.Last(), If(deviceCharts.FirstOrDefault(Function(c) _chart IsNot Nothing AndAlso c.IdChart = _chart.IdChart), deviceCharts.FirstOrDefault()))
+            Chart = If(isNew, deviceCharts.Last(), If(deviceCharts.FirstOrDefault(Function(c) c.IdChart = chosenId), deviceCharts.FirstOrDefault()))
         Catch ex As Exception
             _log.Error($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
         End Try
