@@ -237,7 +237,7 @@ Partial Public Class BaseViewModel
                 ' Only the odd-indexed bytes are kept, which are the low byte of each register, so
                 ' messageData is half the buffer length.
                 ReDim messageData(elabMessage.Length / 2 - 1)
-                For j = 1 To elabMessage.Length - 2 Step 2
+                For j = 1 To elabMessage.Length - 1 Step 2
                     messageData(index) = elabMessage(j)
                     index = index + 1
                 Next

@@ -85,7 +85,7 @@ Partial Public Class BaseViewModel
                 ' five sensors of 128. If no untagged answer arrived, BuffA is still Nothing here.
                 ' The exception then goes to the Catch and nothing is saved.
                 ReDim iData(CInt(BuffA.Length / 4 - 1))
-                Dim stopp = BuffA.Length - 4
+                Dim stopp = BuffA.Length - 3
                 j = 1
                 While j <= stopp
                     ' Each value takes four bytes of BuffA, and only the bytes at offsets 1 and 3

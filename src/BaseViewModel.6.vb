@@ -235,7 +235,7 @@ Partial Public Class BaseViewModel
                 ReDim values(0 To (buffer.Length / 4) - 1)
                 ' Each value spans four bytes, and the second and fourth bytes form a 16-bit
                 ' number, high byte first. For example, bytes 0x01 and 0x90 give 400.
-                For index = 1 To buffer.Length - 4 Step 4
+                For index = 1 To buffer.Length - 3 Step 4
                     value = buffer(index) * 256 + buffer(index + 2) * 1
                     ' Stored as 40000 divided by the raw value, rounded to Integer, so 400
                     ' becomes 100 and 300 becomes 133. A raw zero stores 0.

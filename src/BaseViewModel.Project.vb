@@ -70,7 +70,6 @@ Partial Public Class BaseViewModel
         _log.Info($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} {String.Join(",", types)}")
         If _device Is Nothing Then Return
         Dim items As New ProjectItems(types)
-        IsBusy = True
         sendToDevice(New QueueItem(types(0)) With {.NextItem = items.getNextItem(types(0)), .ProjectItems = items,
                 .FileName = items.getFileName(_projectFolder, types(0))}, True)
     End Sub
