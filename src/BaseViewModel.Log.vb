@@ -37,10 +37,12 @@ Partial Public Class BaseViewModel
                 Case ITEM_TYPE.LOG_OFFLINE_SET_CLOCK
                     item.Index1 = ModbusProtocol.Utility.toS1990(Date.Now)
                 Case ITEM_TYPE.LOG_OFFLINE_SETTING_READING
+                    DataLog = Nothing ' a download without records shows none
                     item.DateFrom = DateFrom
                     item.DateTo = DateTo
                     item.ActionType = [Enum].Parse(GetType(ACTION_TYPE), parameter)
                 Case ITEM_TYPE.LOG_OFFLINE_READING_BUILT_IN_MEMORY
+                    DataLog = Nothing
                     item.MeasuresOffline = New ObservableCollection(Of MeasureOffline)(MeasuresOffline)
                     item.MeasuresOffline.Add(Model.selectMisuraOffline(_device.IdDispositivo, 1, 0, _user.Culture)) ' list id 1: the time
                     item.ActionType = [Enum].Parse(GetType(ACTION_TYPE), parameter)

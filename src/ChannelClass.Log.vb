@@ -46,15 +46,14 @@ Partial Public Class ChannelClass
         send(item, messages)
     End Sub
 
-    ''' <summary>Messages(0) the count, then the headers or phases L1, L2, L3 of each (255) or one waveform.</summary>
+    ''' <summary>Messages(0) the count, then the headers or phases L1, L2, L3 of every slot (255) or one waveform.</summary>
     Private Sub readWaveForms(item As QueueItem)
         send(item, readRegisters(WAVEFORM_COUNT, 1))
-        Dim count As Integer = item.Messages(0).AnswerP.Data
         If item.Type = QueueItem.ITEM_TYPE.LOG_OFFLINE_READ_HEADER_DATE_WAVEFORM Then
-            send(item, Enumerable.Range(0, count).Select(Function(n) readRegisters(item.BaseWaveFormAddress + n * WAVEFORM_LENGTH, WAVEFORM_HEADER_LENGTH)(0)).ToList())
+            send(item, Enumerable.Range(0, WAVEFORM_SLOTS).Select(Function(n) readRegisters(item.BaseWaveFormAddress + n * WAVEFORM_LENGTH, WAVEFORM_HEADER_LENGTH)(0)).ToList())
             Return
         End If
-        Dim numbers As IEnumerable(Of Integer) = If(item.NumWaveFormToRead = 255, Enumerable.Range(1, count), {item.NumWaveFormToRead})
+        Dim numbers As IEnumerable(Of Integer) = If(item.NumWaveFormToRead = 255, Enumerable.Range(1, WAVEFORM_SLOTS), {item.NumWaveFormToRead})
         send(item, numbers.SelectMany(Function(n) Enumerable.Range(0, 3).Select(Function(phase) readRegisters(item.BaseWaveFormAddress + (n - 1) * WAVEFORM_LENGTH + WAVEFORM_HEADER_LENGTH + phase * WAVEFORM_POINTS, item.ComplexMeasure.AnswerReadingLength)(0))).ToList())
     End Sub
 

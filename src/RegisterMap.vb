@@ -46,9 +46,11 @@ Public Module RegisterMap
     ' (2 registers each).
     Public Const LOG_RECORD_COUNT As Integer = 7030
     Public Const LOG_RECORD_INDEX As Integer = 7035
-    ' Waveforms: address of the first, count. Each: header (date), L1, L2, L3: a byte per register.
+    ' Waveforms: address of the first, count, WAVEFORM_SLOTS slots. Each: header (date; 1990 or
+    ' earlier: an empty slot), L1, L2, L3: a byte per register.
     Public Const WAVEFORM_BASE_ADDRESS As Integer = 9000
     Public Const WAVEFORM_COUNT As Integer = 9001
+    Public Const WAVEFORM_SLOTS As Integer = 4
     Public Const WAVEFORM_HEADER_LENGTH As Integer = 4
     Public Const WAVEFORM_POINTS As Integer = 16
     Public Const WAVEFORM_LENGTH As Integer = WAVEFORM_HEADER_LENGTH + 3 * WAVEFORM_POINTS

@@ -348,7 +348,7 @@ INSERT INTO IndicatorPages (IdPagina, IdMisura, TipoIndicatore, Ordine, NuovaRig
 
 INSERT INTO OfflineMeasures (IdMisuraOffline, IdModello, IdElenco, IdMisura, IndiceMisura, Lunghezza, Formato, Scala, Precisione)
     VALUES (1, 1, 1, NULL, 1, 2, 2, 1, NULL),
-           (2, 1, 2, 1, 2, 1, 0, 10, 1);
+           (2, 1, 2, 1, 2, 2, 0, 10, 1);
 
 INSERT INTO OfflineMeasureDescriptions (IdMisuraOffline, Culture, Descrizione) VALUES
     (1, 'en-US', 'Date and time'),

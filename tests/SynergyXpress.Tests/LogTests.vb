@@ -37,6 +37,9 @@ Public Class LogTests
             Assert.Equal(7100 + item.Messages(i).Values(0) * 8, item.Messages(i + 1).Address)
         Next
         Assert.Equal(#3/14/2024 11:00:00 AM#, Utility.fromS1990ToDate(item.Messages(1).AnswerP.Buffer, 0, 4))
+        ' Every measure takes 2 registers of a record, as the reading by dates decodes it.
+        TestDatabase.ensure()
+        Assert.All(Enumerable.Range(1, 5), Sub(id) Assert.Equal(2, Model.selectMisuraOffline(1, id, 0, "en-US").Lunghezza))
     End Sub
 
     <Fact>
@@ -49,9 +52,22 @@ Public Class LogTests
         Dim all As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM) With {.BaseWaveFormAddress = address, .NumWaveFormToRead = 255, .ComplexMeasure = points}
         Dim second As New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM) With {.BaseWaveFormAddress = address, .NumWaveFormToRead = 2, .ComplexMeasure = points}
         TestDevice.run(headers, all, second)
-        Assert.Equal({#3/12/2024 9:14:27 AM#, #3/13/2024 11:02:05 AM#}, headers.Messages.Skip(1).Select(Function(m) Utility.fromS1990ToDateWaveForm(m.AnswerP.Buffer, 0, 8)))
-        Assert.Equal(7, all.Messages.Count)
-        Assert.Equal(all.Messages.Skip(4).Select(Function(m) m.Address), second.Messages.Skip(1).Select(Function(m) m.Address))
+        Assert.Equal({#3/12/2024 9:14:27 AM#, #3/13/2024 11:02:05 AM#, #1/1/1990#, #1/1/1990#}, headers.Messages.Skip(1).Select(Function(m) Utility.fromS1990ToDateWaveForm(m.AnswerP.Buffer, 0, 8)))
+        Assert.Equal(1 + 3 * WAVEFORM_SLOTS, all.Messages.Count)
+        Assert.Equal(all.Messages.Skip(4).Take(3).Select(Function(m) m.Address), second.Messages.Skip(1).Select(Function(m) m.Address))
         Assert.Equal({0, 0, 0, 55, 0, 80}, second.Messages(1).AnswerP.Buffer.Take(6).Select(Function(b) CInt(b)))
+    End Sub
+
+    <Fact>
+    Public Sub WaveFormHeadersOfEverySlotAlsoOnADeviceWithoutWaveForms()
+        Dim slots = $"9010 *{WAVEFORM_SLOTS * WAVEFORM_LENGTH} 0"
+        Dim headers = Function(device As DeviceStandIn.StandIn) TestDevice.run(device, New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_HEADER_DATE_WAVEFORM) With {.BaseWaveFormAddress = 9010})(0).
+            Messages.Skip(1).Select(Function(m) Utility.fromS1990ToDateWaveForm(m.AnswerP.Buffer, 0, 8))
+        Assert.Equal(Enumerable.Repeat(#1/1/1990#, WAVEFORM_SLOTS), headers(TestDevice.withData("9001 0", slots)))
+        ' Slots 1 and 3 recorded, slot 2 empty (dated 1990): Read all reads each slot's own points.
+        Dim recorded = Function() TestDevice.withData("9001 2", slots, "9010 64 81 127 115 0 38 71", $"{9010 + 2 * WAVEFORM_LENGTH} 64 82 234 45 0 55 80")
+        Assert.Equal({#3/12/2024 9:14:27 AM#, #1/1/1990#, #3/13/2024 11:02:05 AM#, #1/1/1990#}, headers(recorded()))
+        Dim all = TestDevice.run(recorded(), New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM) With {.BaseWaveFormAddress = 9010, .NumWaveFormToRead = 255, .ComplexMeasure = New ComplexMeasure With {.AnswerReadingLength = WAVEFORM_POINTS}})(0)
+        Assert.Equal({0, 38, 71, 0, 55, 80}, {1, 7}.SelectMany(Function(i) all.Messages(i).AnswerP.Buffer.Where(Function(b, k) k Mod 2 = 1).Take(3)).Select(Function(b) CInt(b)))
     End Sub
 End Class

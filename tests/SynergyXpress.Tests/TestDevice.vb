@@ -12,9 +12,14 @@ Public Module TestDevice
 
     ''' <summary>A device that holds the model code alone: any other read gets an exception answer.</summary>
     Public Function modelCodeOnly() As DeviceStandIn.StandIn
+        Return withData("0 1001")
+    End Function
+
+    ''' <summary>A device whose data file holds these lines (slave 1).</summary>
+    Public Function withData(ParamArray lines As String()) As DeviceStandIn.StandIn
         Dim dataFile As String = Path.GetTempFileName()
         Try
-            File.WriteAllText(dataFile, "slave 1" & vbLf & "0 1001" & vbLf)
+            File.WriteAllLines(dataFile, {"slave 1"}.Concat(lines))
             Return New DeviceStandIn.StandIn(dataFile)
         Finally
             File.Delete(dataFile)
