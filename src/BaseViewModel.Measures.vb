@@ -113,11 +113,12 @@ Partial Public Class BaseViewModel
     End Sub
 
     ''' <summary>
-    ''' The trend of the chosen chart: the refresh reads its measures.
+    ''' The trend of the chosen chart (none of the device chosen: its first): the refresh reads its measures.
     ''' </summary>
     Private Sub openTrend()
         _log.Info($"{Utility.whoIAm(MethodBase.GetCurrentMethod())}")
         TrendingMeasures = Nothing
+        If _device IsNot Nothing AndAlso (_chart Is Nothing OrElse _chart.IdDispositivo <> _device.IdDispositivo) Then Chart = Model.selectCharts(_device.IdDispositivo, Application.InteractionLayer.Culture)?.FirstOrDefault()
         If _device IsNot Nothing AndAlso _chart IsNot Nothing AndAlso Not _device.IsChannelOpen Then connect(ChannelClass.CX01_CONNECTION_SETTING.DEFAULT_CONNECTION, True)
     End Sub
 End Class

@@ -21,7 +21,7 @@ Partial Public Class BaseViewModel
 
     ''' <summary>The menu chosen in the tree (not one that a read selects); its read replaces it in ParametersAll.</summary>
     Public Sub readMenuParameter(menu As MenuParameter)
-        If menu Is Nothing OrElse (_menuSelected IsNot Nothing AndAlso _menuSelected.IdMenuParameter = menu.IdMenuParameter) Then Return
+        If menu Is Nothing OrElse menu Is _menuSelected Then Return
         ParametersAll.Remove(menu.IdMenuParameter)
         sendToDevice(New QueueItem(If(_device.IsPswAvailable AndAlso Not _device.IsPswReadingFromDeviceComplete, QueueItem.ITEM_TYPE.READ_DEVICE_PASSWORDS, QueueItem.ITEM_TYPE.PARAMETER_READ)) With {.ParameterMenuCode = menu.IdMenuParameter}, True)
     End Sub

@@ -44,7 +44,10 @@ Class TrendView
     Private Sub add(msg As ModbusProtocol.Message)
         Dim name As String = $"{msg.DescriptionShort} [{msg.UM}]"
         If Not _points.ContainsKey(name) Then _points(name) = New List(Of Double)
-        _points(name).Add(msg.Value.Value)
+        Dim value As Double = msg.Value.Value
+        ' A power factor: bit 31 the sign, bits 0-29 the value, as the measure page shows it.
+        If msg.IndicatorType = "F" Then value = Math.Round(If(ModbusProtocol.Utility.applyMask(value * msg.ScaleFactor, 0, 31) = 1, -1, 1) * ModbusProtocol.Utility.applyMask(value * msg.ScaleFactor, 2, 2) / msg.ScaleFactor, msg.Precision.Value)
+        _points(name).Add(value)
         If _points(name).Count > MAX_POINTS Then _points(name).RemoveAt(0)
     End Sub
 End Class
