@@ -161,7 +161,7 @@ Partial Public Class BaseViewModel
                     fileDialog = New SaveFileDialog
                     fileDialog.InitialDirectory = UserDefaultSaveFolder
                     fileDialog.FileName = $"{d_dsp.Descrizione}_{String.Format("{0:yyyyMMddHHmmss}", DateTime.Now)}.xlsx"
-                    fileDialog.DefaultExt = ".txt" ' Required file extension
+                    fileDialog.DefaultExt = ".xlsx" ' Required file extension
                     fileDialog.Filter = "Excel files (*.xlsx)|*.xlsx" ' Optional file extensions
                     If fileDialog.ShowDialog() Then
                         UserDefaultSaveFolder = Path.GetDirectoryName(fileDialog.FileName)
@@ -226,7 +226,7 @@ Partial Public Class BaseViewModel
                                 elabMessageIndex = 0
                                 ReDim elabMessage(bLoop.AnswerP.Buffer.Length - 1)
                             Else
-                                elabMessageIndex = elabMessageIndex + bLoop.AnswerP.Buffer.Length
+                                elabMessageIndex = elabMessage.Length
                                 ReDim Preserve elabMessage(elabMessage.Length + bLoop.AnswerP.Buffer.Length - 1)
                             End If
                             Array.ConstrainedCopy(bLoop.AnswerP.Buffer, 0, elabMessage, elabMessageIndex, bLoop.AnswerP.Buffer.Length)

@@ -272,8 +272,8 @@ Partial Public Class BaseViewModel
         Dim readRequestQueueItem As QueueItem = Nothing
         Try
 
-            ' IsBusy is reset here only on failure. On success it stays set while the queued
-            ' request runs.
+            ' IsBusy is reset here on failure or when no reread is queued. Otherwise it stays set
+            ' while the queued request runs.
             _log.Info(String.Format("{0}", Utility.whoIAm(MethodBase.GetCurrentMethod())))
 
             ' check if the write request is from the monitoring AndAlso com from user ( requestQueueItem.IsCommandFromUser)
@@ -292,6 +292,8 @@ Partial Public Class BaseViewModel
                     readRequestQueueItem = New QueueItem(QueueItem.ITEM_TYPE.PARAMETER_READ)
                     readRequestQueueItem.ParameterMenuCode = requestQueueItem.ParameterMenuCode
                     _requestQueue.enqueue(readRequestQueueItem)
+                Else
+                    IsBusy = False
                 End If
             Else
                 'Wait 3 sec to assure the writing effect before to read other values
@@ -410,6 +412,7 @@ Partial Public Class BaseViewModel
             queueItem.IsCommandFromMonitoring = requestQueueItem.IsCommandFromMonitoring
             _requestQueue.enqueue(queueItem)
         Catch ex As Exception
+            IsBusy = False
             _log.Error(String.Format("{0} {1}{2}{3}", Utility.whoIAm(MethodBase.GetCurrentMethod), ex.Message, vbCrLf, ex.StackTrace))
         End Try
     End Sub

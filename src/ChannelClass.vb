@@ -122,7 +122,7 @@ Partial Public Class ChannelClass
                 Case QueueItem.ITEM_TYPE.PARAMETER_RESET_TO_DEFAULT, QueueItem.ITEM_TYPE.COMMAND_SEND : send(item, writeRegisters(RegisterMap.COMMAND, {item.Command.Codice}))
                 Case QueueItem.ITEM_TYPE.INFO_TEXT_READ : send(item, readRegisters(RegisterMap.INFO_TEXT, 160))
                 Case QueueItem.ITEM_TYPE.INFO_TEXT_WRITE : writeInfoText(item)
-                ' manageLogoRead joins answers rightly only when all have one length: 16 reads of 80 registers.
+                ' The logo in 16 reads of 80 registers.
                 Case QueueItem.ITEM_TYPE.LOGO_READ : send(item, Enumerable.Range(0, 16).Select(Function(k) readRegisters(RegisterMap.LOGO + k * 80, 80)(0)).ToList())
                 Case QueueItem.ITEM_TYPE.LOGO_WRITE : writeLogo(item)
                 Case QueueItem.ITEM_TYPE.SENS_READ : readSensors(item)

@@ -51,7 +51,7 @@ Public Class ProjectTests
         Assert.Equal({4660, 4660}, {values(r(0))(128 + 64 + 31), values(r(0)).Sum()})
         Assert.Equal(New String(" "c, 152) & "LITRES  ", text(r(0), True))
         Assert.Equal({1, 2, 3}, {low(r(1))(0), low(r(1))(128 + 5), low(r(1)).Sum()})
-        ' The logo's registers in order, in answers of one length: manageLogoRead joins no other.
+        ' The logo's registers in order, in answers of one length.
         Assert.Equal(Enumerable.Range(0, 16).Select(Function(k) {RegisterMap.LOGO + k * 80, 160}), r(1).Messages.Select(Function(m) {m.Address, m.AnswerP.Buffer.Length}))
         Assert.Equal(prot.Row1.Concat(prot.Row2).Concat(prot.Row3).Concat(prot.Row4), values(r(2)).Select(Function(v) If(v > 0, CInt(40000 / v), 0)))
         Assert.Equal("NEW PAGE".PadRight(140) & page.Row8, text(r(3)))
