@@ -21,7 +21,7 @@ Partial Public Class BaseViewModel
                 For Each msg As ModbusProtocol.Message In queueItem.Messages
                     ' Only answers to read-register functions 3 and 4 are merged, in message
                     ' order. Other messages are skipped.
-                    If msg.AnswerP IsNot Nothing AndAlso (msg.AnswerP.ModbusFunction = 4 Or msg.AnswerP.ModbusFunction = 3) Then
+                    If msg.AnswerP IsNot Nothing AndAlso (msg.AnswerP.ModbusFunction = ModbusProtocol.Constants.MODBUS_FUNCTION.f4_READINPUT_REGISTER Or msg.AnswerP.ModbusFunction = ModbusProtocol.Constants.MODBUS_FUNCTION.f3_READHOLD_MULTIPLE_REGISTER) Then
                         'Prima risposta
                         If buffer Is Nothing Then
                             ReDim buffer(msg.AnswerP.Buffer.Length - 1)
@@ -141,25 +141,25 @@ Partial Public Class BaseViewModel
                     SamplingIntervalSecond = ModbusProtocol.Utility.convertToInteger(4, queueItem.Messages(6).AnswerP.Buffer, 2)
                 End If
 
-                Dim secondsInMemory As Double = 2097152  '8MB/4Byte
+                Dim memorySlots As Double = 2097152  '8MB/4Byte
                 Dim secondsForSampling = SamplingIntervalHour * 3600 + SamplingIntervalMinute * 60 + SamplingIntervalSecond
                 ' Each logged record takes one 4-byte slot for its timestamp plus one per measure,
                 ' hence Count + 1. The floor gives whole records, and multiplying by the interval
                 ' gives seconds. Example: 3 measures at 0h 1m 0s give floor(2097152 / 4) = 524288
                 ' records × 60 = 31457280 s.
-                Dim seconds As Double = Math.Floor(secondsInMemory / (MeasuresOffline.Count + 1)) * secondsForSampling
+                Dim seconds As Double = Math.Floor(memorySlots / (MeasuresOffline.Count + 1)) * secondsForSampling
 
                 ' Above Int32.MaxValue this conversion throws, and the catch leaves
                 ' LogDateMemoryFull unchanged. With no measures, an interval of 1024 s or more is
                 ' already enough to throw. A zero interval gives zero.
-                Dim dataGiorniTotali As Integer = CType(seconds, Integer)
+                Dim totalSeconds As Integer = CType(seconds, Integer)
                 ' The three parts are whole hours, minutes within the hour and seconds within the
                 ' minute. For example, 31457280 s gives 8738, 8 and 0.
-                Dim dataGiorni = CType(Math.Floor(dataGiorniTotali / 3600), Integer)
-                Dim dataOre = CType(Math.Floor((dataGiorniTotali Mod 3600) / 60), Integer)
-                Dim dataMinuti = CType((dataGiorniTotali Mod 3600) Mod 60, Integer)
+                Dim hoursPart = CType(Math.Floor(totalSeconds / 3600), Integer)
+                Dim minutesPart = CType(Math.Floor((totalSeconds Mod 3600) / 60), Integer)
+                Dim secondsPart = (totalSeconds Mod 3600) Mod 60
 
-                LogDateMemoryFull = $"{Application.InteractionLayer.getResource("973")} {dataGiorni.ToString} {Application.InteractionLayer.getResource("1089")} {dataOre.ToString} {Application.InteractionLayer.getResource("1090")} {dataMinuti.ToString} {Application.InteractionLayer.getResource("1091")}"
+                LogDateMemoryFull = $"{Application.InteractionLayer.getResource("973")} {hoursPart.ToString} {Application.InteractionLayer.getResource("1089")} {minutesPart.ToString} {Application.InteractionLayer.getResource("1090")} {secondsPart.ToString} {Application.InteractionLayer.getResource("1091")}"
             End If
         Catch ex As Exception
             _log.Error($"{Common.Utility.whoIAm(System.Reflection.MethodInfo.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
@@ -173,7 +173,7 @@ Partial Public Class BaseViewModel
     Private Sub manageLogOfflineSettingReading(queueItem As QueueItem)
         Dim idElenco As Long
         Dim offset As Long
-        Dim queueItemOld As QueueItem
+        Dim readingItem As QueueItem
 
         Try
             _log.Info($"{Common.Utility.whoIAm(System.Reflection.MethodInfo.GetCurrentMethod())}")
@@ -187,23 +187,19 @@ Partial Public Class BaseViewModel
                     offset = queueItem.Messages(6).Value
                 End If
 
-                'ActionType in pacchetto vecchio
-                Dim queueItemActionType As QueueItem.ACTION_TYPE = queueItem.ActionType
-                Dim queueItemNumMeasures As Integer = queueItem.NumMeasures
-
                 'creazione pacchetto
-                queueItemOld = New QueueItem(QueueItem.ITEM_TYPE.LOG_OFFLINE_READING)
-                queueItemOld.Index1 = idElenco
-                queueItemOld.Index2 = offset
-                queueItemOld.DateFrom = queueItem.DateFrom
-                queueItemOld.DateTo = queueItem.DateTo
-                queueItemOld.ActionType = queueItemActionType
-                queueItemOld.NumMeasures = queueItemNumMeasures
+                readingItem = New QueueItem(QueueItem.ITEM_TYPE.LOG_OFFLINE_READING)
+                readingItem.Index1 = idElenco
+                readingItem.Index2 = offset
+                readingItem.DateFrom = queueItem.DateFrom
+                readingItem.DateTo = queueItem.DateTo
+                readingItem.ActionType = queueItem.ActionType
+                readingItem.NumMeasures = queueItem.NumMeasures
 
                 ' The follow-up LOG_OFFLINE_READING item carries the list id, offset, date range,
                 ' action type and measure count. A missing id or offset goes out as 0. This
                 ' handler never clears IsBusy; the reading handler does that in its Finally.
-                _requestQueue.enqueue(queueItemOld)
+                _requestQueue.enqueue(readingItem)
             End If
         Catch ex As Exception
             _log.Error($"{Common.Utility.whoIAm(System.Reflection.MethodInfo.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
@@ -246,45 +242,45 @@ Partial Public Class BaseViewModel
                     j = 0
                     ' There is one slot for the timestamp plus one per measure. This must match
                     ' the columns built from the first message.
-                    Dim _item(0 To _measuresOffline.Count) As Object
+                    Dim rowValues(0 To _measuresOffline.Count) As Object
                     'l'elemento 0 è il timestamp
-                    _item(0) = data
+                    rowValues(0) = data
                     j = 1
 
                     ' Columns are added only while reading the first record, and later records
                     ' reuse them.
                     If i = 0 Then dt.Columns.Add(Application.InteractionLayer.getResource("243"))
-                    For Each uiMeasureOffline As MeasureOffline In _measuresOffline
+                    For Each offlineMeasure As MeasureOffline In _measuresOffline
                         ' After the loop this holds the id of the last measure, which selects the
                         ' device whose description names the default file. With no measures it
                         ' stays 0.
-                        idDispositivo = uiMeasureOffline.IdDispositivo
+                        idDispositivo = offlineMeasure.IdDispositivo
                         buffer = New Byte(3) {}
                         ' A record shorter than 4 + 4 × measures bytes makes this copy throw, and
                         ' then no table is shown.
                         Array.ConstrainedCopy(msg.AnswerP.Buffer, offset, buffer, 0, 4)
-                        valore = ModbusProtocol.ProtocolModbus.getData(buffer, 4, msg.AnswerP.ModbusProtocol, uiMeasureOffline.Formato)
-                        If uiMeasureOffline.Mask <> String.Empty Then
-                            mask1Shift = Short.Parse(uiMeasureOffline.Mask.Split(","c)(0))
-                            mask2Shift = Short.Parse(uiMeasureOffline.Mask.Split(","c)(1))
+                        valore = ModbusProtocol.ProtocolModbus.getData(buffer, 4, msg.AnswerP.ModbusProtocol, offlineMeasure.Formato)
+                        If offlineMeasure.Mask <> String.Empty Then
+                            mask1Shift = Short.Parse(offlineMeasure.Mask.Split(","c)(0))
+                            mask2Shift = Short.Parse(offlineMeasure.Mask.Split(","c)(1))
                             ' The mask is two comma-separated shift values. They are applied to
                             ' the raw value before dividing by Scala.
-                            valore = ModbusProtocol.Utility.applyMask(valore, mask1Shift, mask2Shift) / uiMeasureOffline.Scala
+                            valore = ModbusProtocol.Utility.applyMask(valore, mask1Shift, mask2Shift) / offlineMeasure.Scala
                         Else
-                            valore = valore / uiMeasureOffline.Scala
+                            valore = valore / offlineMeasure.Scala
                         End If
 
                         'Arrotondamento
-                        If uiMeasureOffline.Precisione IsNot Nothing Then valore = Math.Round(valore, Int32.Parse(uiMeasureOffline.Precisione))
+                        If offlineMeasure.Precisione IsNot Nothing Then valore = Math.Round(valore, Int32.Parse(offlineMeasure.Precisione))
                         ' A dot in the description is replaced by the REPLACE_WITH_DOT token, and
                         ' the column keeps that name. Two measures with the same description make
                         ' Columns.Add throw, which abandons the whole read.
-                        If i = 0 Then dt.Columns.Add(uiMeasureOffline.Descrizione.Replace(".", "REPLACE_WITH_DOT"))
-                        _item(j) = valore
+                        If i = 0 Then dt.Columns.Add(offlineMeasure.Descrizione.Replace(".", "REPLACE_WITH_DOT"))
+                        rowValues(j) = valore
                         j += 1
                         offset += 4
                     Next
-                    dt.Rows.Add(_item)
+                    dt.Rows.Add(rowValues)
                     i += 1
                 Next
                 ds.Tables.Add(dt)

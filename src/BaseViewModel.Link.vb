@@ -44,10 +44,10 @@ Partial Public Class BaseViewModel
             ConnectLabel = Application.InteractionLayer.getResource("Connected")
 
             Dim channelClass As ChannelClass = _channelClass
-            _t = New Thread(Sub() work(channelClass))
-            _t.IsBackground = True
-            _t.SetApartmentState(ApartmentState.STA)
-            _t.Start()
+            _workerThread = New Thread(Sub() work(channelClass))
+            _workerThread.IsBackground = True
+            _workerThread.SetApartmentState(ApartmentState.STA)
+            _workerThread.Start()
 
             IsBusy = True
             _requestQueue.enqueue(New QueueItem(QueueItem.ITEM_TYPE.MODEL_READ))
@@ -61,14 +61,14 @@ Partial Public Class BaseViewModel
     ''' <summary>
     ''' Closes the link; the worker ends by itself once its link is closed.
     ''' </summary>
-    Private Sub disconnect(flag As Boolean)
+    Private Sub disconnect(isError As Boolean)
         Try
             _log.Info($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())}")
             If _channelClass IsNot Nothing Then
                 _channelClass.ConnectionClosedReason = ChannelClass.CONNECTION_CLOSED_REASON.CLOSED_BY_USER
-                _channelClass.closeConnection(flag)
+                _channelClass.closeConnection(isError)
             End If
-            _t = Nothing
+            _workerThread = Nothing
             If _device IsNot Nothing Then _device.IsChannelOpen = False
         Catch ex As Exception
             _log.Error($"{Common.Utility.whoIAm(MethodBase.GetCurrentMethod())} {ex.Message}{vbCrLf}{ex.StackTrace}")
@@ -131,7 +131,7 @@ Partial Public Class BaseViewModel
     End Sub
 
     ''' <summary>
-    ''' The worker _t: while its link is open, executes each request and queues it as an answer.
+    ''' The worker (_workerThread): while its link is open, executes each request and queues it as an answer.
     ''' A request taken after the link closed goes back to the queue for the next link.
     ''' </summary>
     Private Sub work(channelClass As ChannelClass)

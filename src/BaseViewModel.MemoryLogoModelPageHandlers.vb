@@ -19,10 +19,10 @@ Partial Public Class BaseViewModel
         Dim data() As Byte
         Dim index As Integer
 
-        Dim element0_2Bytes As Short
-        Dim element1_2Bytes As Short
+        Dim mask1Shift As Short
+        Dim mask2Shift As Short
         Dim result As Double
-        Dim d_dsp As Device = Nothing
+        Dim logDevice As Device = Nothing
 
         Dim val As Double
         Dim fileDialog As SaveFileDialog
@@ -82,10 +82,10 @@ Partial Public Class BaseViewModel
                             If sortedMeasures(j).Mask <> String.Empty Then
                                 ' Mask must hold two comma-separated Short values, and both are
                                 ' passed to applyMask.
-                                element0_2Bytes = Short.Parse(sortedMeasures(j).Mask.Split(",")(0))
-                                element1_2Bytes = Short.Parse(sortedMeasures(j).Mask.Split(",")(1))
+                                mask1Shift = Short.Parse(sortedMeasures(j).Mask.Split(",")(0))
+                                mask2Shift = Short.Parse(sortedMeasures(j).Mask.Split(",")(1))
 
-                                val = ModbusProtocol.Utility.applyMask(result, element0_2Bytes, element1_2Bytes)
+                                val = ModbusProtocol.Utility.applyMask(result, mask1Shift, mask2Shift)
                                 ' This is the scaled value. For example, a raw 1234 with Scala 10
                                 ' gives 123.4.
                                 result = (val / sortedMeasures(j).Scala)
@@ -144,13 +144,13 @@ Partial Public Class BaseViewModel
                 DataLogSelectedTabIndex = 1
                 Application.InteractionLayer.DataLog = DataLog
 
-                d_dsp = Model.selectDispositivoByIdDispositivo(idDispositivo)
+                logDevice = Model.selectDispositivoByIdDispositivo(idDispositivo)
 
                 If item.ActionType = QueueItem.ACTION_TYPE.DOWNLOAD_TXT Then
 
                     fileDialog = New SaveFileDialog
                     fileDialog.InitialDirectory = UserDefaultSaveFolder
-                    fileDialog.FileName = $"{d_dsp.Descrizione}_{String.Format("{0:yyyyMMddHHmmss}", DateTime.Now)}.txt"
+                    fileDialog.FileName = $"{logDevice.Descrizione}_{String.Format("{0:yyyyMMddHHmmss}", DateTime.Now)}.txt"
                     fileDialog.DefaultExt = ".txt" ' Required file extension
                     fileDialog.Filter = "Text documents (*.txt)|*.txt" ' Optional file extensions
                     If fileDialog.ShowDialog() Then
@@ -160,7 +160,7 @@ Partial Public Class BaseViewModel
                 ElseIf item.ActionType = QueueItem.ACTION_TYPE.DOWNLOAD_XLS Then
                     fileDialog = New SaveFileDialog
                     fileDialog.InitialDirectory = UserDefaultSaveFolder
-                    fileDialog.FileName = $"{d_dsp.Descrizione}_{String.Format("{0:yyyyMMddHHmmss}", DateTime.Now)}.xlsx"
+                    fileDialog.FileName = $"{logDevice.Descrizione}_{String.Format("{0:yyyyMMddHHmmss}", DateTime.Now)}.xlsx"
                     fileDialog.DefaultExt = ".xlsx" ' Required file extension
                     fileDialog.Filter = "Excel files (*.xlsx)|*.xlsx" ' Optional file extensions
                     If fileDialog.ShowDialog() Then
@@ -170,7 +170,7 @@ Partial Public Class BaseViewModel
                 ElseIf item.ActionType = QueueItem.ACTION_TYPE.DOWNLOAD_TXT_XLS Then
                     fileDialog = New SaveFileDialog
                     fileDialog.InitialDirectory = UserDefaultSaveFolder
-                    fileDialog.FileName = $"{d_dsp.Descrizione}_{String.Format("{0:yyyyMMddHHmmss}", DateTime.Now)}"
+                    fileDialog.FileName = $"{logDevice.Descrizione}_{String.Format("{0:yyyyMMddHHmmss}", DateTime.Now)}"
                     fileDialog.DefaultExt = ".txt" ' Required file extension
                     fileDialog.Filter = "Export files (*.txt,*.xls)|*.txt;*.xls" ' Optional file extensions
                     If fileDialog.ShowDialog() Then
@@ -201,13 +201,13 @@ Partial Public Class BaseViewModel
         Dim dataFile As String = Nothing
         Dim x As Integer = 0
         Dim binary As String = Nothing
-        Dim bmp As New BmpBitmapEncoder
+        Dim encoder As New BmpBitmapEncoder
         Dim rect As Int32Rect = Nothing
         Dim wbmp As WriteableBitmap
-        Dim bpp As Integer
+        Dim bytesPerPixel As Integer
         Dim stride As Integer
         Dim pixelArray() As Byte
-        Dim maxPixel As Integer = 0
+        Dim bandTopRow As Integer = 0
         Dim j As Integer = 0
         Dim width As Integer = 0
         Dim height As Integer = 0
@@ -219,17 +219,17 @@ Partial Public Class BaseViewModel
                 ' Only READ_INPUT_REGISTERS answers are joined, in message order. With none of
                 ' them, elabMessage stays Nothing and the next line throws. That error is logged
                 ' and the chaining below still runs.
-                For Each bLoop In item.Messages
-                    If bLoop.AnswerP IsNot Nothing Then
-                        If bLoop.AnswerP.ModbusFunction = ModbusProtocol.Constants.MODBUS_FUNCTION.READ_INPUT_REGISTERS Then
+                For Each msg In item.Messages
+                    If msg.AnswerP IsNot Nothing Then
+                        If msg.AnswerP.ModbusFunction = ModbusProtocol.Constants.MODBUS_FUNCTION.READ_INPUT_REGISTERS Then
                             If elabMessage Is Nothing Then
                                 elabMessageIndex = 0
-                                ReDim elabMessage(bLoop.AnswerP.Buffer.Length - 1)
+                                ReDim elabMessage(msg.AnswerP.Buffer.Length - 1)
                             Else
                                 elabMessageIndex = elabMessage.Length
-                                ReDim Preserve elabMessage(elabMessage.Length + bLoop.AnswerP.Buffer.Length - 1)
+                                ReDim Preserve elabMessage(elabMessage.Length + msg.AnswerP.Buffer.Length - 1)
                             End If
-                            Array.ConstrainedCopy(bLoop.AnswerP.Buffer, 0, elabMessage, elabMessageIndex, bLoop.AnswerP.Buffer.Length)
+                            Array.ConstrainedCopy(msg.AnswerP.Buffer, 0, elabMessage, elabMessageIndex, msg.AnswerP.Buffer.Length)
                         End If
                     End If
                 Next
@@ -253,15 +253,15 @@ Partial Public Class BaseViewModel
 
                 wbmp = New WriteableBitmap(width, height, 96, 96, PixelFormats.BlackWhite, BitmapPalettes.BlackAndWhite)
                 rect = New Int32Rect(0, 0, wbmp.Width, wbmp.Height)
-                ' bpp is (1 + 7) / 8 = 1, so stride is 128 bytes per row while a 1-bit row needs
+                ' bytesPerPixel is (1 + 7) / 8 = 1, so stride is 128 bytes per row while a 1-bit row needs
                 ' only 16. Only the first 16 bytes of each row are filled.
-                bpp = (wbmp.Format.BitsPerPixel + 7) / 8
-                stride = wbmp.PixelWidth * bpp
+                bytesPerPixel = (wbmp.Format.BitsPerPixel + 7) / 8
+                stride = wbmp.PixelWidth * bytesPerPixel
                 ReDim pixelArray(stride * wbmp.PixelHeight - 1)
 
                 'Image(W x H) = 128,80
                 Dim pixelMatrix(height - 1, width - 1) As String
-                maxPixel = 0
+                bandTopRow = 0
                 ' The device sends the logo column by column. Each byte is a vertical strip of 8
                 ' pixels with bit 0 at the top, and 128 bytes fill a band of 8 rows. For example,
                 ' a byte of 1 at j = 0 sets only pixel (0,0). Ten bands give 80 rows, so exactly
@@ -276,11 +276,11 @@ Partial Public Class BaseViewModel
 
                     'Byte to bit process
                     For index = 0 To 7
-                        pixelMatrix(index + maxPixel, x) = binary(index)
+                        pixelMatrix(index + bandTopRow, x) = binary(index)
                     Next
 
                     ' After column 127 the next strip starts a new band, 8 rows lower.
-                    If x = 127 Then maxPixel = maxPixel + 8
+                    If x = 127 Then bandTopRow = bandTopRow + 8
 
 
                 Next
@@ -313,10 +313,10 @@ Partial Public Class BaseViewModel
 
                 Next
                 wbmp.WritePixels(rect, pixelArray, stride, 0)
-                bmp.Frames.Add(BitmapFrame.Create(wbmp))
+                encoder.Frames.Add(BitmapFrame.Create(wbmp))
 
                 Using fs As New FileStream(dataFile, FileMode.OpenOrCreate)
-                    bmp.Save(fs)
+                    encoder.Save(fs)
                 End Using
 
                 ImageLogoSource = loadSourceImage(dataFile)
@@ -439,7 +439,7 @@ Partial Public Class BaseViewModel
                         ' to the 2-second limit. The page is built either way.
                         While Not _browserLoadCompleted
                             If DateDiff(DateInterval.Second, start, Now) > 2 Then
-                                _log.Error($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} {"Browser takes more than 2 sec to loading"}")
+                                _log.Error($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} Browser takes more than 2 sec to loading")
                                 Exit While
                             End If
                         End While
@@ -459,7 +459,7 @@ Partial Public Class BaseViewModel
 
                         While Not _browserLoadCompleted
                             If DateDiff(DateInterval.Second, start, Now) > 2 Then
-                                _log.Error($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} {"Browser takes more than 2 sec to loading"}")
+                                _log.Error($"{Utility.whoIAm(MethodBase.GetCurrentMethod())} Browser takes more than 2 sec to loading")
                                 Exit While
                             End If
                         End While

@@ -35,12 +35,12 @@ Partial Public Class BaseViewModel
     End Function
 
     ''' <summary>The advanced password gives both levels: the writes check the user level for both.</summary>
-    Private Sub onSetUserLevelPassword(parameter As Object)
-        If parameter Is Nothing Then
+    Private Sub onSetUserLevelPassword(password As Object)
+        If password Is Nothing Then
             MenuUtilityUser.Execute(Nothing)
         ElseIf _device IsNot Nothing Then
-            _device.IsPswAdvAuthenticated = String.Equals(parameter, _device.PswAdvValue)
-            _device.IsPswUserAuthenticated = _device.IsPswAdvAuthenticated OrElse String.Equals(parameter, _device.PswUserValue)
+            _device.IsPswAdvAuthenticated = String.Equals(password, _device.PswAdvValue)
+            _device.IsPswUserAuthenticated = _device.IsPswAdvAuthenticated OrElse String.Equals(password, _device.PswUserValue)
             RaisePropertyChanged("Device")
         End If
     End Sub

@@ -263,7 +263,7 @@ Partial Public Class BaseViewModel
         Get
             ' Only a read status of exactly 1 selects 1.png, while Nothing or any other value
             ' gives 0.png. Both are plain file paths under the application base directory.
-            If _readStatus.HasValue AndAlso _readStatus.HasValue AndAlso _readStatus.Value = 1 Then
+            If _readStatus.HasValue AndAlso _readStatus.Value = 1 Then
                 Return String.Format("{0}Images\1.png", AppDomain.CurrentDomain.BaseDirectory)
             End If
             Return String.Format("{0}Images\0.png", AppDomain.CurrentDomain.BaseDirectory)
@@ -1129,7 +1129,7 @@ Partial Public Class BaseViewModel
     ''' </summary>
     Protected WithEvents _channelClass As ChannelClass
 
-    Protected _t As Thread
+    Protected _workerThread As Thread
     Protected _serialPort As SerialPort
     Protected _socket As Socket
     Protected _hidDevice As HidLibrary.HidDevice
