@@ -22,10 +22,10 @@ Partial Public Class BaseViewModel
     ''' </summary>
     Private Function buildPage(ByVal messages As List(Of ModbusProtocol.Message)) As String
         Dim result As String = String.Empty
-        Dim measureGap As Long = 0
+        Dim minScale As Long = 0
         Dim fsScale As Long
         Dim interval As Long
-        Dim newmin As Long
+        Dim minTh As Long
         Dim iVal As Int64
         Dim progressValue As Double
         Dim bitV As String
@@ -36,14 +36,14 @@ Partial Public Class BaseViewModel
             messages = messages.OrderBy(Function(x) x.IndicatorOrder).ToList()
             If messages IsNot Nothing AndAlso messages.Count > 0 Then
                 For Each msg In messages
-                    ' measureGap stays 0 here, so gauges start from zero and the interval covers
+                    ' minScale stays 0 here, so gauges start from zero and the interval covers
                     ' the full scale.
-                    measureGap = 0
+                    minScale = 0
                     ' Without an explicit full scale, the range comes from the unit of measure.
-                    fsScale = If(msg.FsIndicator Is Nothing, getMax(msg.UM), msg.FsIndicator.ToString())
-                    newmin = getMin(msg.UM, fsScale)
+                    fsScale = If(msg.FsIndicator Is Nothing, getMax(msg.UM), msg.FsIndicator.Value)
+                    minTh = getMin(msg.UM, fsScale)
                     ' Splits the range into five tick intervals, e.g. fsScale 100 gives 20.
-                    interval = CLng((fsScale - measureGap) / 5)
+                    interval = CLng((fsScale - minScale) / 5)
                     newLine = If(msg.IndicatorNewLine, "1", "0")
                     If msg.Value IsNot Nothing Then
                         ' A reading is skipped without an entry when its value is Nothing or the
@@ -63,11 +63,11 @@ Partial Public Class BaseViewModel
                                 Case "C"
                                     result += IIf(result <> String.Empty, "§", String.Empty) + String.Format("buildLabel@container@{0}@{1}@{2}@{3}@{4}", msg.MeasureId.ToString, msg.DescriptionShort, msg.Value.ToString.Replace(",", "."), msg.UM, newLine)
                                 Case "N"
-                                    result += IIf(result <> String.Empty, "§", String.Empty) + String.Format("buildGaugeCircular@container@{0}@{1}@{2}@{3}@{4}@{5}@{6}@{7}@{8}", msg.MeasureId.ToString, msg.DescriptionShort, msg.Value.ToString.Replace(",", "."), msg.UM, measureGap.ToString, fsScale.ToString, newmin.ToString, interval.ToString, newLine)
+                                    result += IIf(result <> String.Empty, "§", String.Empty) + String.Format("buildGaugeCircular@container@{0}@{1}@{2}@{3}@{4}@{5}@{6}@{7}@{8}", msg.MeasureId.ToString, msg.DescriptionShort, msg.Value.ToString.Replace(",", "."), msg.UM, minScale.ToString, fsScale.ToString, minTh.ToString, interval.ToString, newLine)
                                 Case "G"
-                                    result += IIf(result <> String.Empty, "§", String.Empty) + String.Format("buildGaugeHalfCircular@container@{0}@{1}@{2}@{3}@{4}@{5}@{6}@{7}@{8}", msg.MeasureId.ToString, msg.DescriptionShort, msg.Value.ToString.Replace(",", "."), msg.UM, measureGap.ToString, fsScale.ToString, newmin.ToString, interval.ToString, newLine)
+                                    result += IIf(result <> String.Empty, "§", String.Empty) + String.Format("buildGaugeHalfCircular@container@{0}@{1}@{2}@{3}@{4}@{5}@{6}@{7}@{8}", msg.MeasureId.ToString, msg.DescriptionShort, msg.Value.ToString.Replace(",", "."), msg.UM, minScale.ToString, fsScale.ToString, minTh.ToString, interval.ToString, newLine)
                                 Case "R"
-                                    result += IIf(result <> String.Empty, "§", String.Empty) + String.Format("buildBarHorizontal@container@{0}@{1}@{2}@{3}@{4}@{5}@{6}@{7}", msg.MeasureId.ToString, msg.DescriptionShort, msg.Value.ToString.Replace(",", "."), msg.UM, measureGap.ToString, fsScale.ToString, newmin.ToString, newLine)
+                                    result += IIf(result <> String.Empty, "§", String.Empty) + String.Format("buildBarHorizontal@container@{0}@{1}@{2}@{3}@{4}@{5}@{6}@{7}", msg.MeasureId.ToString, msg.DescriptionShort, msg.Value.ToString.Replace(",", "."), msg.UM, minScale.ToString, fsScale.ToString, minTh.ToString, newLine)
                                 Case "Z"
                                     result += IIf(result <> String.Empty, "§", String.Empty) + String.Format("buildGaugeWithCentralZero@container@{0}@{1}@{2}@{3}@{4}@{5}@{6}", msg.MeasureId.ToString, msg.DescriptionShort, msg.Value.ToString.Replace(",", "."), fsScale.ToString, interval.ToString, msg.UM, newLine)
                                 Case "F"

@@ -108,7 +108,6 @@ Partial Public Class BaseViewModel
 
 #Region "manageReadClockDevice"
     Private Sub manageReadClockDevice(queueItem As QueueItem)
-        Dim share As New DateTime
         Try
             _log.Info(String.Format("{0}", Utility.whoIAm(MethodBase.GetCurrentMethod)))
             If queueItem IsNot Nothing Then
@@ -120,8 +119,7 @@ Partial Public Class BaseViewModel
                         ' The clock takes six registers, 12 bytes from offset 0. The round
                         ' trip through ToString and CDate uses the current culture and drops
                         ' fractions of a second.
-                        share = CDate(ModbusProtocol.Utility.convertToDate(0, queueItem.Messages(0).AnswerP.Buffer, 6 * 2).ToString)
-                        DeviceClock = share
+                        DeviceClock = CDate(ModbusProtocol.Utility.convertToDate(0, queueItem.Messages(0).AnswerP.Buffer, 6 * 2).ToString)
                     End If
                 End If
             End If
@@ -134,7 +132,7 @@ Partial Public Class BaseViewModel
 #Region "manageSetClockDevice"
     Private Sub manageSetClockDevice(queueItem As QueueItem)
         Dim deviceTime = Date.MinValue
-        Dim dt As TimeSpan
+        Dim clockDifference As TimeSpan
         Dim dispatcher = Application.Current.Dispatcher
         Try
             _log.Info(String.Format("{0}", Utility.whoIAm(MethodBase.GetCurrentMethod)))
@@ -152,11 +150,11 @@ Partial Public Class BaseViewModel
                         deviceTime = CDate(ModbusProtocol.Utility.convertToDate(0, queueItem.Messages(2).AnswerP.Buffer, 6 * 2).ToString)
                         ' Both times are cut to whole seconds (10,000,000 ticks = 1 s) before
                         ' subtracting. A clock set from 10:00:00.7 and read back as 10:00:04
-                        ' gives dt = 4 s.
-                        dt = deviceTime.AddTicks(-deviceTime.Ticks Mod 10000000).Subtract(queueItem.DateFrom.Value.AddTicks(-queueItem.DateFrom.Value.Ticks Mod 10000000))
+                        ' gives clockDifference = 4 s.
+                        clockDifference = deviceTime.AddTicks(-deviceTime.Ticks Mod TimeSpan.TicksPerSecond).Subtract(queueItem.DateFrom.Value.AddTicks(-queueItem.DateFrom.Value.Ticks Mod TimeSpan.TicksPerSecond))
                         ' The write counts as verified only if the device clock reads 0 to 10
                         ' s after the time sent. A clock behind the sent time also fails.
-                        If (dt.TotalSeconds >= 0 AndAlso dt.TotalSeconds <= 10) Then
+                        If (clockDifference.TotalSeconds >= 0 AndAlso clockDifference.TotalSeconds <= 10) Then
                             If (dispatcher.CheckAccess()) Then
                                 MessageBox.Show(String.Format("[{0}] {1}", Date.Now.ToString, Application.InteractionLayer.getResource("951")), Application.InteractionLayer.ApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
                             Else
@@ -236,7 +234,7 @@ Partial Public Class BaseViewModel
                 ' Each value spans four bytes, and the second and fourth bytes form a 16-bit
                 ' number, high byte first. For example, bytes 0x01 and 0x90 give 400.
                 For index = 1 To buffer.Length - 3 Step 4
-                    value = buffer(index) * 256 + buffer(index + 2) * 1
+                    value = buffer(index) * 256 + buffer(index + 2)
                     ' Stored as 40000 divided by the raw value, rounded to Integer, so 400
                     ' becomes 100 and 300 becomes 133. A raw zero stores 0.
                     values(j) = IIf(value > 0, 40000 / value, 0)
@@ -329,12 +327,10 @@ Partial Public Class BaseViewModel
                 queueItem.Messages.Count > 0 Then
                 For Each msg In queueItem.Messages
                     If msg.Value IsNot Nothing Then
-                        Dim app As Double? = msg.Value
-                        Dim scaleF As Double = msg.ScaleFactor
                         ' A scaled value is kept only if its text parses as a whole number.
                         ' 125 with scale 1 passes, while 125 with scale 0.5 gives 62.5 and the
                         ' measure is left out.
-                        If (Long.TryParse(CStr(app * scaleF), memVal)) Then
+                        If (Long.TryParse(CStr(msg.Value * msg.ScaleFactor), memVal)) Then
                             ' With duplicate measure ids the first message wins, and later
                             ' ones are only logged.
                             If Not dic.ContainsKey(msg.MeasureId) Then

@@ -29,7 +29,7 @@ Partial Public Class BaseViewModel
     ''' <param name="queueItem"></param>
     ''' <remarks></remarks>
     Private Sub manageParameterRead(ByVal queueItem As QueueItem)
-        Dim _isParameterFound = False
+        Dim isParameterFound = False
         Try
             _log.Info(String.Format("{0}", Utility.whoIAm(MethodBase.GetCurrentMethod())))
             ' When the operation is cancelled, nothing is selected or stored, but Finally still
@@ -49,7 +49,7 @@ Partial Public Class BaseViewModel
                     If menuParent.IdMenuParameter = queueItem.ParameterMenuCode Then
                         menuParent.IsSelected = True
                         _menuSelected = menuParent
-                        _isParameterFound = True
+                        isParameterFound = True
                         ' A top-level match leaves the outer loop here, before the expand step
                         ' below, so only parents reached through a submenu are expanded.
                         Exit For
@@ -60,7 +60,7 @@ Partial Public Class BaseViewModel
                                 If submenu.IdMenuParameter = queueItem.ParameterMenuCode Then
                                     submenu.IsSelected = True
                                     _menuSelected = submenu
-                                    _isParameterFound = True
+                                    isParameterFound = True
                                     ' This Exit For leaves only the submenu loop. The flag check
                                     ' below then expands the parent and leaves the outer loop.
                                     Exit For
@@ -68,7 +68,7 @@ Partial Public Class BaseViewModel
                             Next
                         End If
                     End If
-                    If _isParameterFound Then
+                    If isParameterFound Then
                         menuParent.IsMenuExpanded = True
                         Exit For
                     End If

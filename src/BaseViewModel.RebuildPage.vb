@@ -26,9 +26,7 @@ Partial Public Class BaseViewModel
                     ' interpreto il messaggio e rimappo con le risorse
                     Dim minScale As Long, maxScale As Long, minTh As Long, increment As Long
                     minScale = 0
-                    ' FsIndicator is converted from its text to Long. If it isn't numeric, the
-                    ' conversion throws and the whole page comes back empty.
-                    maxScale = If(msg.FsIndicator IsNot Nothing, msg.FsIndicator.ToString(), getMax(msg.UM))
+                    maxScale = If(msg.FsIndicator IsNot Nothing, msg.FsIndicator.Value, getMax(msg.UM))
                     minTh = getMin(msg.UM, maxScale)
                     ' The tick step is one fifth of the range, so maxScale 100 gives 20.
                     increment = CLng((maxScale - minScale) / 5)
@@ -38,8 +36,7 @@ Partial Public Class BaseViewModel
                         ' The scaled value has to parse as a whole Long, or the message is skipped
                         ' for every indicator type. A fractional result such as 1.5 × 1 = "1.5"
                         ' fails, and so does a result out of Long range.
-                        Dim lngValue As String = (msg.Value * msg.ScaleFactor)
-                        If Long.TryParse(lngValue, valueToAct) Then
+                        If Long.TryParse(CStr(msg.Value * msg.ScaleFactor), valueToAct) Then
                             Select Case msg.DefaultIndicator
                                 Case "E"
                                     ' A separator goes only before entries that follow the first
@@ -110,12 +107,12 @@ Partial Public Class BaseViewModel
                                     ' shown value is 10.
                                     Dim value_bin As String = Convert.ToString(valueToAct, 2).PadLeft(32, "0"c)
 
-                                    Dim sign_bit As Boolean
-                                    ' A second bit of 0 sets sign_bit, so "1" is emitted.
+                                    Dim capacitiveInductiveFlag As Boolean
+                                    ' A second bit of 0 sets capacitiveInductiveFlag, so "1" is emitted.
                                     If value_bin(1) = "0" Then
-                                        sign_bit = True
+                                        capacitiveInductiveFlag = True
                                     Else
-                                        sign_bit = False
+                                        capacitiveInductiveFlag = False
                                     End If
 
                                     ' assemblaggio del valore da visualizzare
@@ -125,7 +122,7 @@ Partial Public Class BaseViewModel
                                     pageDefinition &= IIf(pageDefinition <> String.Empty, "§", String.Empty) &
                                                       String.Format("rebuildGaugeCapacitiveInductive@{0}@{1}@{2}@{3}",
                                                                     msg.MeasureId.ToString, valueToCalculate.ToString.Replace(",", "."),
-                                                                    IIf(sign_bit, 1, 0).ToString, 5)
+                                                                    IIf(capacitiveInductiveFlag, 1, 0).ToString, 5)
                                 Case Else
                                     pageDefinition &= IIf(pageDefinition <> String.Empty, "§", String.Empty) &
                                                       String.Format("rebuildLabel@{0}@{1}@{2}",

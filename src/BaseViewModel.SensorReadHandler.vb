@@ -26,13 +26,12 @@ Partial Public Class BaseViewModel
     ''' updated only when its TableLenCfg is above 0.
     ''' </summary>
     Private Sub manageSensRead(queueItem As QueueItem)
-        Dim BuffA As Byte() = Nothing
-        Dim BuffB As Byte() = Nothing
-        Dim iData As Integer() = Nothing
-        Dim index As Integer = 0
-        Dim indexA As Integer = 0
+        Dim valuesBuffer As Byte() = Nothing
+        Dim labelsBuffer As Byte() = Nothing
+        Dim values As Integer() = Nothing
+        Dim valuesLength As Integer = 0
+        Dim labelsLength As Integer = 0
         Dim j As Integer = 0
-        Dim tmpv As Integer = 0
         Dim k As Integer = 0
         Dim items As Integer = 0
         Dim line1 As String = ""
@@ -54,46 +53,43 @@ Partial Public Class BaseViewModel
                         ' message order, so the order of queueItem.Messages fixes the byte layout
                         ' decoded below.
                         If (mess.Tag Is Nothing) Then
-                            If (BuffA Is Nothing) Then
-                                ReDim BuffA(mess.AnswerP.Buffer.Length - 1)
+                            If (valuesBuffer Is Nothing) Then
+                                ReDim valuesBuffer(mess.AnswerP.Buffer.Length - 1)
                             Else
-                                ReDim Preserve BuffA(BuffA.Length + mess.AnswerP.Buffer.Length - 1)
+                                ReDim Preserve valuesBuffer(valuesBuffer.Length + mess.AnswerP.Buffer.Length - 1)
                             End If
 
-                            ' index holds the previous length of BuffA, so each answer is placed
+                            ' valuesLength holds the previous length of valuesBuffer, so each answer is placed
                             ' right after the one before.
-                            Array.ConstrainedCopy(mess.AnswerP.Buffer, 0, BuffA, index, mess.AnswerP.Buffer.Length)
+                            Array.ConstrainedCopy(mess.AnswerP.Buffer, 0, valuesBuffer, valuesLength, mess.AnswerP.Buffer.Length)
 
-                            index = BuffA.Length
+                            valuesLength = valuesBuffer.Length
                         ElseIf (TypeOf mess.Tag Is String) Then
 
-                            If (BuffB Is Nothing) Then
-                                ReDim BuffB(mess.AnswerP.Buffer.Length - 1)
+                            If (labelsBuffer Is Nothing) Then
+                                ReDim labelsBuffer(mess.AnswerP.Buffer.Length - 1)
                             Else
-                                ReDim Preserve BuffB(BuffB.Length + mess.AnswerP.Buffer.Length - 1)
+                                ReDim Preserve labelsBuffer(labelsBuffer.Length + mess.AnswerP.Buffer.Length - 1)
                             End If
 
-                            ' indexA plays the same role for BuffB.
-                            Array.ConstrainedCopy(mess.AnswerP.Buffer, 0, BuffB, indexA, mess.AnswerP.Buffer.Length)
+                            ' labelsLength plays the same role for labelsBuffer.
+                            Array.ConstrainedCopy(mess.AnswerP.Buffer, 0, labelsBuffer, labelsLength, mess.AnswerP.Buffer.Length)
 
-                            indexA = BuffB.Length
+                            labelsLength = labelsBuffer.Length
                         End If
                     End If
                 Next
 
-                ' There is one value per 4 bytes, so 2560 bytes give iData(0 To 639): 640 values,
-                ' five sensors of 128. If no untagged answer arrived, BuffA is still Nothing here.
+                ' There is one value per 4 bytes, so 2560 bytes give values(0 To 639): 640 values,
+                ' five sensors of 128. If no untagged answer arrived, valuesBuffer is still Nothing here.
                 ' The exception then goes to the Catch and nothing is saved.
-                ReDim iData(CInt(BuffA.Length / 4 - 1))
-                Dim stopp = BuffA.Length - 3
+                ReDim values(CInt(valuesBuffer.Length / 4 - 1))
                 j = 1
-                While j <= stopp
-                    ' Each value takes four bytes of BuffA, and only the bytes at offsets 1 and 3
+                While j <= valuesBuffer.Length - 3
+                    ' Each value takes four bytes of valuesBuffer, and only the bytes at offsets 1 and 3
                     ' are used, as high and low byte. For example, bytes 00 12 00 34 give &H12 *
                     ' 256 + &H34 = 4660.
-                    tmpv = BuffA(j) * 256 + BuffA(j + 2) * 1
-
-                    iData(items) = tmpv
+                    values(items) = valuesBuffer(j) * 256 + valuesBuffer(j + 2)
 
                     items += 1
                     j += 4
@@ -101,9 +97,9 @@ Partial Public Class BaseViewModel
             End If
 
             ' Nothing is decoded unless both a value answer and a label answer arrived.
-            If (Not iData Is Nothing AndAlso Not BuffB Is Nothing) Then
+            If (Not values Is Nothing AndAlso Not labelsBuffer Is Nothing) Then
 
-                Dim rowCount As Integer = 32
+                Dim rowLength As Integer = 32
                 Dim oneSensDataLen As Integer = 128
 
                 Dim oneSensLabelLen As Integer = 32
@@ -130,7 +126,7 @@ Partial Public Class BaseViewModel
 
                     numColum = _device.PressSensorNameLenCfg * 2
                     ReDim sensData(oneSensDataLen - 1)
-                    Array.ConstrainedCopy(BuffB, 0, sensData, 0, oneSensDataLen)
+                    Array.ConstrainedCopy(labelsBuffer, 0, sensData, 0, oneSensDataLen)
                     ' Only odd bytes hold characters, one per two bytes, and each label line spans
                     ' numColum bytes. With NameLenCfg = 8 the block is 64 bytes and numColum = 16.
                     ' line1 then takes bytes 1..15, line2 17..31, line3 33..47 and line4 49..63.
@@ -171,17 +167,17 @@ Partial Public Class BaseViewModel
 
                     ' Row n starts n * 32 values into the sensor's block and NumSamples + 1 values
                     ' are copied. The rows stay apart only while NumSamples is at most 31.
-                    rowCount = 32
+                    rowLength = 32
                     ' ReDim to NumSamples gives NumSamples + 1 elements, which matches the count
                     ' copied below.
                     ReDim sensor.Row1(sensor.NumSamples)
                     ReDim sensor.Row2(sensor.NumSamples)
                     ReDim sensor.Row3(sensor.NumSamples)
                     ReDim sensor.Row4(sensor.NumSamples)
-                    Array.ConstrainedCopy(iData, 0, sensor.Row1, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, rowCount, sensor.Row2, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, rowCount * 2, sensor.Row3, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, rowCount * 3, sensor.Row4, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, 0, sensor.Row1, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, rowLength, sensor.Row2, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, rowLength * 2, sensor.Row3, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, rowLength * 3, sensor.Row4, 0, sensor.NumSamples + 1)
 
                     sensor = Nothing
                 End If
@@ -196,11 +192,11 @@ Partial Public Class BaseViewModel
                     oneSensDataLen = _device.TempSensorNameLenCfg * 2 * 4
                     numColum = _device.TempSensorNameLenCfg * 2
                     ReDim sensData(oneSensDataLen - 1)
-                    ' Label blocks lie back to back in BuffB in the order press, temp, fuel, aux,
+                    ' Label blocks lie back to back in labelsBuffer in the order press, temp, fuel, aux,
                     ' aux2, each NameLenCfg * 8 bytes long. The offset adds up every earlier block
                     ' even when that sensor's table length is 0, so it does not depend on which
                     ' sensors are enabled.
-                    Array.ConstrainedCopy(BuffB, _device.PressSensorNameLenCfg * 2 * 4, sensData, 0, oneSensDataLen)
+                    Array.ConstrainedCopy(labelsBuffer, _device.PressSensorNameLenCfg * 2 * 4, sensData, 0, oneSensDataLen)
                     For i As Integer = 1 To oneSensDataLen - 1 Step 2
                         If (i < numColum) Then
                             line1 &= If(sensData(i) = &HFF, "", Chr(sensData(i)))
@@ -229,21 +225,21 @@ Partial Public Class BaseViewModel
                         sensor.RowLabel4 = line4.Replace(Chr(0), "").Trim
                     End If
 
-                    ' oneSensDataLen is reused here as this sensor's start index in iData. Each
+                    ' oneSensDataLen is reused here as this sensor's start index in values. Each
                     ' sensor owns 128 values (4 rows of 32), so press starts at 0, temp at 128,
                     ' fuel at 256, aux at 384 and aux2 at 512.
                     oneSensDataLen = 128
                     oneSensLabelLen = _device.TempSensorTableLenCfg
 
-                    rowCount = 32
+                    rowLength = 32
                     ReDim sensor.Row1(sensor.NumSamples)
                     ReDim sensor.Row2(sensor.NumSamples)
                     ReDim sensor.Row3(sensor.NumSamples)
                     ReDim sensor.Row4(sensor.NumSamples)
-                    Array.ConstrainedCopy(iData, oneSensDataLen, sensor.Row1, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount, sensor.Row2, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount * 2, sensor.Row3, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount * 3, sensor.Row4, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen, sensor.Row1, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength, sensor.Row2, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength * 2, sensor.Row3, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength * 3, sensor.Row4, 0, sensor.NumSamples + 1)
 
                     sensor = Nothing
                 End If
@@ -257,7 +253,7 @@ Partial Public Class BaseViewModel
                     oneSensDataLen = _device.FuelSensorNameLenCfg * 2 * 4
                     numColum = _device.FuelSensorNameLenCfg * 2
                     ReDim sensData(oneSensDataLen - 1)
-                    Array.ConstrainedCopy(BuffB, _device.PressSensorNameLenCfg * 2 * 4 + _device.TempSensorNameLenCfg * 2 * 4, sensData, 0, oneSensDataLen)
+                    Array.ConstrainedCopy(labelsBuffer, _device.PressSensorNameLenCfg * 2 * 4 + _device.TempSensorNameLenCfg * 2 * 4, sensData, 0, oneSensDataLen)
                     For i As Integer = 1 To oneSensDataLen - 1 Step 2
                         If (i < numColum) Then
                             line1 &= If(sensData(i) = &HFF, "", Chr(sensData(i)))
@@ -289,15 +285,15 @@ Partial Public Class BaseViewModel
                     oneSensDataLen = 256
                     oneSensLabelLen = _device.FuelSensorTableLenCfg
 
-                    rowCount = 32
+                    rowLength = 32
                     ReDim sensor.Row1(sensor.NumSamples)
                     ReDim sensor.Row2(sensor.NumSamples)
                     ReDim sensor.Row3(sensor.NumSamples)
                     ReDim sensor.Row4(sensor.NumSamples)
-                    Array.ConstrainedCopy(iData, oneSensDataLen, sensor.Row1, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount, sensor.Row2, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount * 2, sensor.Row3, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount * 3, sensor.Row4, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen, sensor.Row1, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength, sensor.Row2, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength * 2, sensor.Row3, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength * 3, sensor.Row4, 0, sensor.NumSamples + 1)
 
                     sensor = Nothing
                 End If
@@ -311,7 +307,7 @@ Partial Public Class BaseViewModel
                     oneSensDataLen = _device.AuxSensorNameLenCfg * 2 * 4
                     numColum = _device.AuxSensorNameLenCfg * 2
                     ReDim sensData(oneSensDataLen - 1)
-                    Array.ConstrainedCopy(BuffB, _device.PressSensorNameLenCfg * 2 * 4 + _device.TempSensorNameLenCfg * 2 * 4 + _device.FuelSensorNameLenCfg * 2 * 4, sensData, 0, oneSensDataLen)
+                    Array.ConstrainedCopy(labelsBuffer, _device.PressSensorNameLenCfg * 2 * 4 + _device.TempSensorNameLenCfg * 2 * 4 + _device.FuelSensorNameLenCfg * 2 * 4, sensData, 0, oneSensDataLen)
                     For i As Integer = 1 To oneSensDataLen - 1 Step 2
                         If (i < numColum) Then
                             line1 &= If(sensData(i) = &HFF, "", Chr(sensData(i)))
@@ -343,15 +339,15 @@ Partial Public Class BaseViewModel
                     oneSensDataLen = 384
                     oneSensLabelLen = _device.AuxSensorTableLenCfg
 
-                    rowCount = 32
+                    rowLength = 32
                     ReDim sensor.Row1(sensor.NumSamples)
                     ReDim sensor.Row2(sensor.NumSamples)
                     ReDim sensor.Row3(sensor.NumSamples)
                     ReDim sensor.Row4(sensor.NumSamples)
-                    Array.ConstrainedCopy(iData, oneSensDataLen, sensor.Row1, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount, sensor.Row2, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount * 2, sensor.Row3, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount * 3, sensor.Row4, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen, sensor.Row1, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength, sensor.Row2, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength * 2, sensor.Row3, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength * 3, sensor.Row4, 0, sensor.NumSamples + 1)
 
                     sensor = Nothing
                 End If 'AUX2
@@ -365,7 +361,7 @@ Partial Public Class BaseViewModel
                     oneSensDataLen = _device.Aux2SensorNameLenCfg * 2 * 4
                     numColum = _device.Aux2SensorNameLenCfg * 2
                     ReDim sensData(oneSensDataLen - 1)
-                    Array.ConstrainedCopy(BuffB, _device.PressSensorNameLenCfg * 2 * 4 + _device.TempSensorNameLenCfg * 2 * 4 + _device.FuelSensorNameLenCfg * 2 * 4 + _device.AuxSensorNameLenCfg * 2 * 4, sensData, 0, oneSensDataLen)
+                    Array.ConstrainedCopy(labelsBuffer, _device.PressSensorNameLenCfg * 2 * 4 + _device.TempSensorNameLenCfg * 2 * 4 + _device.FuelSensorNameLenCfg * 2 * 4 + _device.AuxSensorNameLenCfg * 2 * 4, sensData, 0, oneSensDataLen)
                     For i As Integer = 1 To oneSensDataLen - 1 Step 2
                         If (i < numColum) Then
                             line1 &= If(sensData(i) = &HFF, "", Chr(sensData(i)))
@@ -397,15 +393,15 @@ Partial Public Class BaseViewModel
                     oneSensDataLen = 512
                     oneSensLabelLen = _device.Aux2SensorTableLenCfg
 
-                    rowCount = 32
+                    rowLength = 32
                     ReDim sensor.Row1(sensor.NumSamples)
                     ReDim sensor.Row2(sensor.NumSamples)
                     ReDim sensor.Row3(sensor.NumSamples)
                     ReDim sensor.Row4(sensor.NumSamples)
-                    Array.ConstrainedCopy(iData, oneSensDataLen, sensor.Row1, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount, sensor.Row2, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount * 2, sensor.Row3, 0, sensor.NumSamples + 1)
-                    Array.ConstrainedCopy(iData, oneSensDataLen + rowCount * 3, sensor.Row4, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen, sensor.Row1, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength, sensor.Row2, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength * 2, sensor.Row3, 0, sensor.NumSamples + 1)
+                    Array.ConstrainedCopy(values, oneSensDataLen + rowLength * 3, sensor.Row4, 0, sensor.NumSamples + 1)
 
                     sensor = Nothing
                 End If
