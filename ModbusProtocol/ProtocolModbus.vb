@@ -148,7 +148,7 @@ Public Class ProtocolModbus
     Public Shared Function getData(buffer As Byte(), length As Integer, protocol As Constants.PROTOCOL, format As Constants.DATA_FORMAT) As Double
         If buffer Is Nothing OrElse length < 2 OrElse length > buffer.Length Then Return 0
 
-        Select Case CInt(format)
+        Select Case format
             Case Constants.DATA_FORMAT.UINT32
                 If length >= 4 Then Return Utility.convertToLong(0, buffer, 4)
                 Return Utility.convertToLong(length - 2, buffer, 2)

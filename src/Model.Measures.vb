@@ -16,8 +16,8 @@ Partial Public Class Model
                             "0 AS NuovaRiga, i.IdChart IS NOT NULL AS Sel", culture, "$device", idDispositivo, "$chart", idChart)
     End Function
 
-    Private Shared Function selectMisure(fromWhere As String, newLineSelected As String, culture As String, ParamArray parameters As Object()) As List(Of Measure)
-        Return selectList(New List(Of Measure), $"SELECT ms.*, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura")} AS Testo, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura", "DescrizioneBreve")} AS Breve, i.Ordine, {newLineSelected} FROM {fromWhere}",
+    Private Shared Function selectMisure(fromWhere As String, newLineAndSelectedColumns As String, culture As String, ParamArray parameters As Object()) As List(Of Measure)
+        Return selectList(New List(Of Measure), $"SELECT ms.*, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura")} AS Testo, {textOf("MeasureDescriptions", "IdMisura", "ms.IdMisura", "DescrizioneBreve")} AS Breve, i.Ordine, {newLineAndSelectedColumns} FROM {fromWhere}",
             Function(r) New Measure With {
                 .IdMisura = CLng(r("IdMisura")), .Indirizzo = CInt(r("Indirizzo")), .NumeroRegistri = CInt(r("NumeroRegistri")), .Formato = CInt(r("Formato")),
                 .Scala = CDbl(r("Scala")), .UM = CStr(r("UM")), .Precisione = CInt(r("Precisione")), .TipoIndicatore = CStr(r("TipoIndicatore")),

@@ -316,7 +316,7 @@ INSERT INTO EnumeratorValues (IdEnumeratore, Valore, Culture, Descrizione) VALUE
     (3, 1, 'en-US', 'Enabled'),
     (3, 1, 'it-IT', 'Abilitato');
 
--- A small parameter menu tree of the model (the parameters come with their issue)
+-- A small parameter menu tree of the model
 INSERT INTO ParameterMenus (IdMenuParametro, IdModello, IdMenuPadre, Ordine) VALUES
     (1, 1, NULL, 1),
     (2, 1, 1, 1),

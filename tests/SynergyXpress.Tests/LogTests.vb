@@ -63,9 +63,9 @@ Public Class LogTests
         Dim slots = $"9010 *{WAVEFORM_SLOTS * WAVEFORM_LENGTH} 0"
         Dim headers = Function(device As DeviceStandIn.StandIn) TestDevice.run(device, New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_HEADER_DATE_WAVEFORM) With {.BaseWaveFormAddress = 9010})(0).
             Messages.Skip(1).Select(Function(m) Utility.fromS1990ToDateWaveForm(m.AnswerP.Buffer, 0, 8))
-        Assert.Equal(Enumerable.Repeat(#1/1/1990#, WAVEFORM_SLOTS), headers(TestDevice.withData("9001 0", slots)))
+        Assert.Equal(Enumerable.Repeat(#1/1/1990#, WAVEFORM_SLOTS), headers(TestDevice.withData($"{WAVEFORM_COUNT} 0", slots)))
         ' Slots 1 and 3 recorded, slot 2 empty (dated 1990): Read all reads each slot's own points.
-        Dim recorded = Function() TestDevice.withData("9001 2", slots, "9010 64 81 127 115 0 38 71", $"{9010 + 2 * WAVEFORM_LENGTH} 64 82 234 45 0 55 80")
+        Dim recorded = Function() TestDevice.withData($"{WAVEFORM_COUNT} 2", slots, "9010 64 81 127 115 0 38 71", $"{9010 + 2 * WAVEFORM_LENGTH} 64 82 234 45 0 55 80")
         Assert.Equal({#3/12/2024 9:14:27 AM#, #1/1/1990#, #3/13/2024 11:02:05 AM#, #1/1/1990#}, headers(recorded()))
         Dim all = TestDevice.run(recorded(), New QueueItem(ITEM_TYPE.LOG_OFFLINE_READ_WAVEFORM) With {.BaseWaveFormAddress = 9010, .NumWaveFormToRead = 255, .ComplexMeasure = New ComplexMeasure With {.AnswerReadingLength = WAVEFORM_POINTS}})(0)
         Assert.Equal({0, 38, 71, 0, 55, 80}, {1, 7}.SelectMany(Function(i) all.Messages(i).AnswerP.Buffer.Where(Function(b, k) k Mod 2 = 1).Take(3)).Select(Function(b) CInt(b)))

@@ -12,7 +12,7 @@ Public Module TestDevice
 
     ''' <summary>A device that holds the model code alone: any other read gets an exception answer.</summary>
     Public Function modelCodeOnly() As DeviceStandIn.StandIn
-        Return withData("0 1001")
+        Return withData($"{RegisterMap.MODEL_CODE} 1001")
     End Function
 
     ''' <summary>A device whose data file holds these lines (slave 1).</summary>
